@@ -25,6 +25,16 @@ Partial Public Class ClsSBA
 
 #End Region
 
+    ''' <summary>
+    ''' Asks the licence library once; the answer and its reason are kept for every later call.
+    ''' </summary>
+    Private Function CrypkeyIsValid() As Boolean
+        If Not mCrypKeyIsChecked Then
+            mCrypKeyIsValid = CrypKey.IsLicensed(mCrypKeyMsg)
+            mCrypKeyIsChecked = True
+        End If
+        Return mCrypKeyIsValid
+    End Function
 
 #Region "Helpers that get objects from the Live SBA Database (NOT ImportData)"
 

@@ -1,0 +1,78 @@
+' RunMe's checks after the front-end path, the licence refusal, the front end's model and the
+' company dialog, all through the OLE DB stand-in on a front end made from the schema.
+Public Class FrontEndTests
+
+    Private Shared Function Run(ByVal fe As String, ByVal args As String) As List(Of String)
+        Return Dialogs(Sub() RunMe.Main(args.Split(" "c).Select(Function(a) If(a = "FE", fe, a)).ToArray()))
+    End Function
+
+    <Theory>
+    <InlineData("-f FE -s server -d Test -p ImportItems", "No frontend version provided.  -1")>
+    <InlineData("-f FE -a 11 -d Test -p ImportItems", "No Sba Server Name provided.")>
+    <InlineData("-f FE -a 11 -s server -p ImportItems", "No Sba Database Name provided.")>
+    <InlineData("-f FE -a 11 -s server -d Test -p Nonsense", "Unknown function called.")>
+    Public Sub EachCheckStopsTheRunWithItsMessage(ByVal args As String, ByVal expected As String)
+        Assert.Equal(New String() {expected}, Run(NewFrontEnd(), args))
+    End Sub
+
+    <Fact>
+    Public Sub WithoutALicenceAnImportClearsSaResultAndTouchesNothingElse()
+        Dim fe As String = NewFrontEnd(sql:="INSERT INTO saResult VALUES ('old', 'row', 'Added');")
+        Dim shown = Run(fe, "-f FE -a 11 -s " & NewCompany("<Item><Name>Bolt</Name><AccountType>ServiceItem</AccountType></Item>") & " -d Test -p ImportItems")
+        Assert.Equal(New String() {"Functionality Not Enabled: Cannot complete required function because:" & Environment.NewLine & Environment.NewLine & "No licence for ERP.exe was found on this computer."}, shown)
+        Assert.Empty(Results(fe))
+        Assert.Equal(0, Query(fe, "SELECT * FROM Products").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub TheModelIsProWithTheProTablesLocalWithoutThemAndUnknownWhenUnreadable()
+        Dim notADatabase As String = Path.Combine(NewFolder(), "fe.mdb")
+        File.WriteAllText(notADatabase, "not a database")
+        Assert.Equal(ERPliteModel.Pro, GetFrontendERPliteModel(NewFrontEnd(pro:=True)))
+        Assert.Equal(ERPliteModel.Local, GetFrontendERPliteModel(NewFrontEnd()))
+        Assert.Equal(ERPliteModel.Unknown, GetFrontendERPliteModel(notADatabase))
+    End Sub
+
+    Private Shared Function CompanyNames(ByVal fe As String) As String
+        Dim row As DataRow = Query(fe, "SELECT * FROM [My Company Information]").Rows(0)
+        Return row("SBA Server Name").ToString & "|" & row("SBA Database Name").ToString
+    End Function
+
+    <Fact>
+    Public Sub SelectCompanyShowsTheStoredNamesAndOKWritesWhatWasTyped()
+        Dim fe As String = NewFrontEnd(sql:="UPDATE [My Company Information] SET [SBA Server Name] = 'old server', [SBA Database Name] = 'Old ""Co""';")
+        Dim before As String = ""
+        Dialogs(Sub() RunMe.Main(New String() {"-f", fe, "-a", "11", "-p", "SelectCompany"}),
+                Sub(dialog)
+                    Dim company As FrmSelectCompany = CType(dialog, FrmSelectCompany)
+                    before = company.txtServerName.Text & "|" & company.txtDatabaseName.Text
+                    company.txtServerName.Text = "/srv/companies"
+                    company.txtDatabaseName.Text = "O'Brien ""Ltd"""
+                    company.btnOK.PerformClick()
+                End Sub)
+        Assert.Equal("old server|Old ""Co""", before)
+        Assert.Equal("/srv/companies|O'Brien ""Ltd""", CompanyNames(fe))
+    End Sub
+
+    <Fact>
+    Public Sub SelectCompanyWritesNothingOnCancelNorForAnEmptyName()
+        Dim fe As String = NewFrontEnd(sql:="UPDATE [My Company Information] SET [SBA Server Name] = 's', [SBA Database Name] = 'd';")
+        Dim cancel = Dialogs(Sub() RunMe.Main(New String() {"-f", fe, "-a", "11", "-p", "SelectCompany"}),
+                             Sub(dialog)
+                                 CType(dialog, FrmSelectCompany).txtServerName.Text = "changed"
+                                 CType(dialog, FrmSelectCompany).btnCancel.PerformClick()
+                             End Sub)
+        Dim empty = Dialogs(Sub() RunMe.Main(New String() {"-f", fe, "-a", "11", "-p", "SelectCompany"}),
+                            Sub(dialog)
+                                Dim company As FrmSelectCompany = CType(dialog, FrmSelectCompany)
+                                company.txtServerName.Text = " "
+                                company.txtDatabaseName.Text = "changed"
+                                company.btnOK.PerformClick()
+                                company.btnCancel.PerformClick()
+                            End Sub)
+        Assert.Equal(New String() {"Select Company"}, cancel)
+        Assert.Equal(New String() {"Select Company", "Enter both the server name and the company database name."}, empty)
+        Assert.Equal("s|d", CompanyNames(fe))
+    End Sub
+
+End Class
