@@ -209,6 +209,7 @@ Partial Public Class ClsSBA
                                                 theFinAcctString = ors("AssetAcct").ToString
                                                 sbaFinAcct = GetFinancialAccountByName(theFinAcctString)
                                                 If sbaFinAcct Is Nothing Then Throw New ArgumentException("Asset Financial Account not found in SBA '" & theFinAcctString & "'")
+                                                sbaInvItem.PurchaseFinancialAccount = sbaFinAcct
 
                                                 theFinAcctString = ors("IncomeAcct").ToString
                                                 sbaFinAcct = GetFinancialAccountByName(theFinAcctString)

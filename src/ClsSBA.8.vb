@@ -207,7 +207,7 @@ Partial Public Class ClsSBA
                                     ' units and price.
                                     If mERPliteModel = ModGeneralUtilities.ERPliteModel.Pro Then
                                         SQL = "SELECT [Inventory Transactions].UnitsShipped, " & _
-                                            " [Inventory Transactions].UnitsShippedConv, [Inventory Transactions].UnitPrice, [Inventory Transactions].UnitPriceConv, [Inventory Transactions].TransactionDate, [Inventory Transactions].TransactionDescription, [Inventory Transactions].ProductID, " & _
+                                            " [Inventory Transactions].UnitsShippedConv, [Inventory Transactions].UnitPrice, [Inventory Transactions].UnitPriceConv, [Inventory Transactions].TransactionDate, [Inventory Transactions].TransactionDescription, [Inventory Transactions].ProductID, [Inventory Transactions].GLAccount, " & _
                                             "Products.ProductName, Products.ItemType As ItemType, Products.qbFullName As qbFullName, Products.Manufacturer As Manufacturer, Classes.ClassFullName AS ClassFullName FROM ( [Inventory Transactions] " & _
                                             "INNER JOIN Products ON [Inventory Transactions].ProductID = Products.ProductID )" & _
                                             " LEFT JOIN Classes ON [Inventory Transactions].ClassID = Classes.ClassID " & _
@@ -216,7 +216,7 @@ Partial Public Class ClsSBA
 
                                     Else
                                         SQL = "SELECT [Inventory Transactions].UnitsShipped, " & _
-                                        "[Inventory Transactions].UnitPrice, [Inventory Transactions].TransactionDate, [Inventory Transactions].TransactionDescription, [Inventory Transactions].ProductID, " & _
+                                        "[Inventory Transactions].UnitPrice, [Inventory Transactions].TransactionDate, [Inventory Transactions].TransactionDescription, [Inventory Transactions].ProductID, [Inventory Transactions].GLAccount, " & _
                                         "Products.ProductName, Products.ItemType As ItemType, Products.qbFullName As qbFullName, Products.Manufacturer As Manufacturer FROM ( [Inventory Transactions] " & _
                                         "INNER JOIN Products ON [Inventory Transactions].ProductID = Products.ProductID ) " & _
                                         "WHERE [Inventory Transactions].SalesOrderID = " & SOItem & " AND [Inventory Transactions].[CustomerID] <> 0 AND ([Inventory Transactions].[IsExported] = 0 " & _
@@ -333,7 +333,7 @@ Partial Public Class ClsSBA
                                                     Case DocumentLineType.SalesInvoiceTaxLine
                                                         Dim SbaSaleTaxFinancialAccount As IFinancialAccount = Nothing
 
-                                                        BillToName = MainRs("GLAccount").ToString
+                                                        BillToName = SecondLevelNestedRs("GLAccount").ToString
 
                                                         SbaSaleTaxFinancialAccount = GetFinancialAccountByName(BillToName)
 

@@ -2,23 +2,19 @@
 ' company dialog, all through the OLE DB stand-in on a front end made from the schema.
 Public Class FrontEndTests
 
-    Private Shared Function Run(ByVal fe As String, ByVal args As String) As List(Of String)
-        Return Dialogs(Sub() RunMe.Main(args.Split(" "c).Select(Function(a) If(a = "FE", fe, a)).ToArray()))
-    End Function
-
     <Theory>
     <InlineData("-f FE -s server -d Test -p ImportItems", "No frontend version provided.  -1")>
     <InlineData("-f FE -a 11 -d Test -p ImportItems", "No Sba Server Name provided.")>
     <InlineData("-f FE -a 11 -s server -p ImportItems", "No Sba Database Name provided.")>
     <InlineData("-f FE -a 11 -s server -d Test -p Nonsense", "Unknown function called.")>
     Public Sub EachCheckStopsTheRunWithItsMessage(ByVal args As String, ByVal expected As String)
-        Assert.Equal(New String() {expected}, Run(NewFrontEnd(), args))
+        Assert.Equal(New String() {expected}, RunMain(NewFrontEnd(), args))
     End Sub
 
     <Fact>
     Public Sub WithoutALicenceAnImportClearsSaResultAndTouchesNothingElse()
         Dim fe As String = NewFrontEnd(sql:="INSERT INTO saResult VALUES ('old', 'row', 'Added');")
-        Dim shown = Run(fe, "-f FE -a 11 -s " & NewCompany("<Item><Name>Bolt</Name><AccountType>ServiceItem</AccountType></Item>") & " -d Test -p ImportItems")
+        Dim shown = RunMain(fe, "-f FE -a 11 -s " & NewCompany("<Item><Name>Bolt</Name><AccountType>ServiceItem</AccountType></Item>") & " -d Test -p ImportItems")
         Assert.Equal(New String() {"Functionality Not Enabled: Cannot complete required function because:" & Environment.NewLine & Environment.NewLine & "No licence for ERP.exe was found on this computer."}, shown)
         Assert.Empty(Results(fe))
         Assert.Equal(0, Query(fe, "SELECT * FROM Products").Rows.Count)

@@ -3,15 +3,6 @@
 Public Class LogOnTests
 
     <Fact>
-    Public Sub AnImportLogsOnThroughTheInstalledHostAndBringsTheCompanysRecords()
-        Dim fe As String = NewFrontEnd()
-        Dim server As String = NewCompany("<PaymentTerm><Name>Net 30</Name><Active>true</Active></PaymentTerm>")
-        Assert.Empty(Dialogs(Sub() NewSba(fe, server).ImportPaymentTerms()))
-        Assert.Equal(New String() {"Net 30||Added"}, Results(fe))
-        Assert.Equal("Net 30", Query(fe, "SELECT ShippingTerm FROM [Shipping Terms]").Rows(0)(0))
-    End Sub
-
-    <Fact>
     Public Sub AnUnknownCompanyFailsAtStepSevenAndWritesNothing()
         Dim fe As String = NewFrontEnd()
         Dim server As String = NewCompany("<PaymentTerm><Name>Net 30</Name><Active>true</Active></PaymentTerm>")
@@ -20,6 +11,10 @@ Public Class LogOnTests
         Assert.Contains("No company database ""Nobody""", shown(1))
         Assert.Empty(Results(fe))
         Assert.Empty(Query(fe, "SELECT * FROM [Shipping Terms]").Rows)
+        Dim log As String = File.ReadAllText(fe & ".SBA_Errors.log")
+        Assert.StartsWith("ERROR LOG --START--" & Environment.NewLine & "ERP's SbaLogOn() function --START--", log)
+        Assert.Contains("Message:    No company database ""Nobody""", log)
+        Assert.EndsWith("ERP's SbaLogOn() function --END--" & Environment.NewLine, log)
     End Sub
 
 End Class

@@ -60,10 +60,12 @@ Public Module TestSupport
                 Select String.Join("|", row.ItemArray.Select(Function(v) v.ToString))).ToList()
     End Function
 
-    ' A server folder holding the company "Test" made of these records.
-    Public Function NewCompany(ByVal records As String) As String
+    ' A server folder holding the company "Test": tests/Company.xml where no records are given.
+    Public Function NewCompany(Optional ByVal records As String = Nothing) As String
         Dim server As String = NewFolder()
-        File.WriteAllText(Path.Combine(server, "Test.xml"), "<Company>" & records & "</Company>")
+        If records Is Nothing Then records = File.ReadAllText(Path.Combine(Root, "tests", "Company.xml"))
+        If Not records.StartsWith("<Company>") Then records = "<Company>" & records & "</Company>"
+        File.WriteAllText(Path.Combine(server, "Test.xml"), records)
         Return server
     End Function
 
@@ -120,6 +122,11 @@ Public Module TestSupport
             timer.Dispose()
         End Try
         Return seen
+    End Function
+
+    ' RunMe run with these switches, FE standing for the front end; gives back the dialogs shown.
+    Public Function RunMain(ByVal fe As String, ByVal args As String) As List(Of String)
+        Return Dialogs(Sub() RunMe.Main(args.Split(" "c).Select(Function(a) If(a = "FE", fe, a)).ToArray()))
     End Function
 
 End Module

@@ -100,18 +100,9 @@ Namespace Microsoft.BusinessSolutions.SmallBusinessAccounting
             MyBase.New(sba, row)
         End Sub
 
-        Friend Property Kind() As AccountType
-            Get
-                Return CType([Enum].Parse(GetType(AccountType), Text("AccountType")), AccountType)
-            End Get
-            Set(ByVal Value As AccountType)
-                mRow("AccountType") = Value.ToString
-            End Set
-        End Property
-
         Public ReadOnly Property AccountType() As AccountType Implements IItemAccount.AccountType
             Get
-                Return Kind
+                Return CType([Enum].Parse(GetType(AccountType), Text("AccountType")), AccountType)
             End Get
         End Property
 
@@ -211,11 +202,11 @@ Namespace Microsoft.BusinessSolutions.SmallBusinessAccounting
 
         ' Every field but the kind goes back to its default: no name, no accounts, active, zero.
         Public Sub SetAllPropertiesToDefaultValues() Implements IItemAccount.SetAllPropertiesToDefaultValues
-            Dim type As AccountType = Kind
+            Dim kind As String = Text("AccountType")
             For Each column As DataColumn In mRow.Table.Columns
                 mRow(column) = column.DefaultValue
             Next
-            Kind = type
+            mRow("AccountType") = kind
         End Sub
 
         ' Adds a new item or keeps the changes to an existing one, and writes the company file.

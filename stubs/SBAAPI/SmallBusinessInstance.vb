@@ -173,26 +173,26 @@ Namespace Microsoft.BusinessSolutions.SmallBusinessAccounting
             End Get
         End Property
 
-        Private Function NewItem(ByVal type As AccountType) As ItemAccount
-            Dim item As New ItemAccount(Me, Table("Item").NewRow())
-            item.Kind = type
-            Return item
+        Private Function NewItem(ByVal kind As String) As ItemAccount
+            Dim row As DataRow = Table("Item").NewRow()
+            row("AccountType") = kind
+            Return New ItemAccount(Me, row)
         End Function
 
         Public Function CreateKitItemAccount() As IKitItemAccount Implements ISmallBusinessInstance.CreateKitItemAccount
-            Return NewItem(AccountType.KitItem)
+            Return NewItem("KitItem")
         End Function
 
         Public Function CreateInventoryItemAccount() As IInventoryItemAccount Implements ISmallBusinessInstance.CreateInventoryItemAccount
-            Return NewItem(AccountType.InventoryItem)
+            Return NewItem("InventoryItem")
         End Function
 
         Public Function CreateNonInventoryItemAccount() As INonInventoryItemAccount Implements ISmallBusinessInstance.CreateNonInventoryItemAccount
-            Return NewItem(AccountType.NonInventoryItem)
+            Return NewItem("NonInventoryItem")
         End Function
 
         Public Function CreateServiceItemAccount() As IServiceItemAccount Implements ISmallBusinessInstance.CreateServiceItemAccount
-            Return NewItem(AccountType.ServiceItem)
+            Return NewItem("ServiceItem")
         End Function
 
         Public Function CreateVendorBill(ByVal isRecurring As Boolean, ByVal isCredit As Boolean) As IVendorBill Implements ISmallBusinessInstance.CreateVendorBill
