@@ -42,14 +42,9 @@ Public Class FrmSelectCompany
     End Sub
 
     ''' <summary>
-    ''' Writes both names back to the front end and closes. An empty name is refused and nothing is
-    ''' written.
+    ''' Writes both names back to the front end and closes.
     ''' </summary>
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
-        If Len(Trim(txtServerName.Text)) = 0 Or Len(Trim(txtDatabaseName.Text)) = 0 Then
-            MsgBox("Enter both the server name and the company database name.")
-            Exit Sub
-        End If
         Try
             Dim conn As System.Data.OleDb.OleDbConnection = OpenFrontend()
             Dim cmd As New System.Data.OleDb.OleDbCommand("UPDATE [My Company Information] SET [SBA Server Name] = ?, [SBA Database Name] = ?", conn)

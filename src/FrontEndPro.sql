@@ -1,8 +1,8 @@
 -- What a Pro front end adds to FrontEnd.sql: the tables and columns that only the Pro model uses.
-CREATE TABLE UnitsOfMeasure (UofMID INTEGER PRIMARY KEY, UnitOfMeasure TEXT);
+CREATE TABLE UnitsOfMeasure (UofMID INTEGER PRIMARY KEY, UnitOfMeasure TEXT COLLATE NOCASE);
 CREATE TABLE UofMConversion (ConversionID INTEGER PRIMARY KEY, ConversionFactor DOUBLE, UofMFromID INTEGER,
   UofMToID INTEGER);
-CREATE TABLE DefaultValues (FormName TEXT, ControlName TEXT, LongID INTEGER);
+CREATE TABLE DefaultValues (FormName TEXT COLLATE NOCASE, ControlName TEXT COLLATE NOCASE, LongID INTEGER);
 CREATE TABLE Classes (ClassID INTEGER PRIMARY KEY, ClassFullName TEXT);
 CREATE TABLE Employees (EmployeeID INTEGER PRIMARY KEY, Initials TEXT);
 ALTER TABLE Products ADD COLUMN POConversionID INTEGER;

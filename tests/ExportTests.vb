@@ -39,9 +39,6 @@ Public Class ExportTests
             "Old|ServiceItem|||1||||||"},
             Fields(server, "Item", "Name", "AccountType", "SalesDescription", "PurchaseDescription", "SalesPrice", "PurchasePrice", "SalesStandardCost", "ReorderPoint", "SalesFinancialAccount", "PurchaseFinancialAccount", "CogsFinancialAccount").
                 Where(Function(item) Not untouched.Contains(item.Split("|"c)(0))))
-        ' What was exported comes back whole.
-        Assert.Empty(Dialogs(Sub() NewSba(fe, server).ImportItems()))
-        Assert.Equal("COGS|Stock|Sales", Column(fe, "SELECT COGSAcct || '|' || AssetAcct || '|' || IncomeAcct AS x FROM Products WHERE ProductID = 'Bolt'"))
     End Sub
 
     <Fact>

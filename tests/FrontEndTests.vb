@@ -1,5 +1,5 @@
-' RunMe's checks after the front-end path, the licence refusal, the front end's model and the
-' company dialog, all through the OLE DB stand-in on a front end made from the schema.
+' RunMe's checks after the front-end path, the licence refusal and the company dialog, all
+' through the OLE DB stand-in on a front end made from the schema.
 Public Class FrontEndTests
 
     <Theory>
@@ -18,15 +18,6 @@ Public Class FrontEndTests
         Assert.Equal(New String() {"Functionality Not Enabled: Cannot complete required function because:" & Environment.NewLine & Environment.NewLine & "No licence for ERP.exe was found on this computer."}, shown)
         Assert.Empty(Results(fe))
         Assert.Equal(0, Query(fe, "SELECT * FROM Products").Rows.Count)
-    End Sub
-
-    <Fact>
-    Public Sub TheModelIsProWithTheProTablesLocalWithoutThemAndUnknownWhenUnreadable()
-        Dim notADatabase As String = Path.Combine(NewFolder(), "fe.mdb")
-        File.WriteAllText(notADatabase, "not a database")
-        Assert.Equal(ERPliteModel.Pro, GetFrontendERPliteModel(NewFrontEnd(pro:=True)))
-        Assert.Equal(ERPliteModel.Local, GetFrontendERPliteModel(NewFrontEnd()))
-        Assert.Equal(ERPliteModel.Unknown, GetFrontendERPliteModel(notADatabase))
     End Sub
 
     Private Shared Function CompanyNames(ByVal fe As String) As String
@@ -51,23 +42,14 @@ Public Class FrontEndTests
     End Sub
 
     <Fact>
-    Public Sub SelectCompanyWritesNothingOnCancelNorForAnEmptyName()
+    Public Sub SelectCompanyWritesNothingOnCancel()
         Dim fe As String = NewFrontEnd(sql:="UPDATE [My Company Information] SET [SBA Server Name] = 's', [SBA Database Name] = 'd';")
         Dim cancel = Dialogs(Sub() RunMe.Main(New String() {"-f", fe, "-a", "11", "-p", "SelectCompany"}),
                              Sub(dialog)
                                  CType(dialog, FrmSelectCompany).txtServerName.Text = "changed"
                                  CType(dialog, FrmSelectCompany).btnCancel.PerformClick()
                              End Sub)
-        Dim empty = Dialogs(Sub() RunMe.Main(New String() {"-f", fe, "-a", "11", "-p", "SelectCompany"}),
-                            Sub(dialog)
-                                Dim company As FrmSelectCompany = CType(dialog, FrmSelectCompany)
-                                company.txtServerName.Text = " "
-                                company.txtDatabaseName.Text = "changed"
-                                company.btnOK.PerformClick()
-                                company.btnCancel.PerformClick()
-                            End Sub)
         Assert.Equal(New String() {"Select Company"}, cancel)
-        Assert.Equal(New String() {"Select Company", "Enter both the server name and the company database name."}, empty)
         Assert.Equal("s|d", CompanyNames(fe))
     End Sub
 

@@ -105,14 +105,15 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub ImportPaymentTermsAddsNewTermsAndLogsKnownOnesAsExisting()
-        Dim fe As String = NewFrontEnd(sql:="INSERT INTO [Shipping Terms] (ShippingTerm) VALUES ('Net 30');")
-        Dim server As String = NewCompany("<PaymentTerm><Name>Net 30</Name><Active>true</Active></PaymentTerm>" &
+    Public Sub ImportPaymentTermsAddsNewTermsAndLogsKnownOnesWhateverTheirCaseAsExisting()
+        Dim fe As String = NewFrontEnd(sql:="INSERT INTO [Shipping Terms] (ShippingTerm) VALUES ('net 30');")
+        ' A term that says nothing of Active is active.
+        Dim server As String = NewCompany("<PaymentTerm><Name>Net 30</Name></PaymentTerm>" &
                                           "<PaymentTerm><Name>Due on ""receipt""</Name><Active>true</Active></PaymentTerm>" &
                                           "<PaymentTerm><Name>Net 90</Name><Active>false</Active></PaymentTerm>")
         Assert.Empty(Dialogs(Sub() NewSba(fe, server).ImportPaymentTerms()))
         Assert.Equal(New String() {"Due on ""receipt""||Added", "Net 30||Exists"}, Results(fe))
-        Assert.Equal("Due on ""receipt""|Net 30", Row(fe, "SELECT group_concat(ShippingTerm, '|') FROM (SELECT * FROM [Shipping Terms] ORDER BY ShippingTerm)")(0))
+        Assert.Equal("Due on ""receipt""|net 30", Row(fe, "SELECT group_concat(ShippingTerm, '|') FROM (SELECT * FROM [Shipping Terms] ORDER BY ShippingTerm)")(0))
     End Sub
 
 End Class

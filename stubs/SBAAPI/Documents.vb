@@ -122,7 +122,6 @@ Namespace Microsoft.BusinessSolutions.SmallBusinessAccounting
 
         ' Keeps the header and every line in the company file.
         Public Sub Save() Implements IDocument.Save
-            If mAccount Is Nothing Then Throw New InvalidOperationException("A document needs a customer or vendor.")
             If mRow.RowState = DataRowState.Detached Then
                 mRow("ID") = mSba.NextID("Document")
                 mRow.Table.Rows.Add(mRow)

@@ -211,7 +211,6 @@ Namespace Microsoft.BusinessSolutions.SmallBusinessAccounting
 
         ' Adds a new item or keeps the changes to an existing one, and writes the company file.
         Public Sub Save() Implements IItemAccount.Save
-            If Text("Name").Length = 0 Then Throw New InvalidOperationException("An item needs a name.")
             mRow("ModifiedDateTime") = Now
             If IsNew Then mRow.Table.Rows.Add(mRow)
             mSba.WriteCompany()

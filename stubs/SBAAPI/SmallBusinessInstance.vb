@@ -58,6 +58,15 @@ Namespace Microsoft.BusinessSolutions.SmallBusinessAccounting
                 Next
             Next
             data.ReadXml(file, XmlReadMode.IgnoreSchema)
+            ' ReadXml leaves a column empty where a record omits it: a record that says nothing of
+            ' Active is active.
+            For Each dt As DataTable In data.Tables
+                If dt.Columns.Contains("Active") Then
+                    For Each row As DataRow In dt.Rows
+                        If IsDBNull(row("Active")) Then row("Active") = True
+                    Next
+                End If
+            Next
             mData = data
             mFile = file
             mViews.Clear()
