@@ -65,7 +65,7 @@ Namespace Microsoft.BusinessSolutions.SmallBusinessAccounting
 
         Public ReadOnly Property Active() As Boolean Implements IAccount.Active
             Get
-                Return Not IsDBNull(mRow("Active")) AndAlso CBool(mRow("Active"))
+                Return CBool(mRow("Active"))
             End Get
         End Property
     End Class
