@@ -352,9 +352,8 @@ Partial Public Class ClsSBA
                             strPurchase = """" & Replace(strPurchase, """", """""") & """"
                         End If
 
-                        ' Doubles are concatenated using the current culture's formatting, so they
-                        ' must render with a period as the decimal separator for the statement to
-                        ' parse.
+                        ' Doubles go in through Str, which always writes a period as the decimal
+                        ' separator, so the statement parses whatever the regional settings.
                         If Not hshProds.ContainsKey(strItemName) Then
                             If mERPliteModel = ModGeneralUtilities.ERPliteModel.Pro Then
                                 ' Pro inserts add POConversionID, SerialLotTypeDefault and
@@ -368,10 +367,10 @@ Partial Public Class ClsSBA
                                    "AvgUnitPrice, qbIsImported, " & _
                                    "Acct, COGSAcct, AssetAcct, IncomeAcct, ExpenseAcct, POConversionID, SerialLotTypeDefault, LotQuantityDefault " & _
                                    ") VALUES (" _
-                                   & strItemID & ", " & strItemID & ", " & strDummyItem & ", " & strProdDesc & ", " & dblMin & ", " & dblPrice & ", " & dblCost _
-                                   & ", " & dblPurchase & ", " & strItemQtys & ", " & strQtyBreak & ", " & strFilter _
+                                   & strItemID & ", " & strItemID & ", " & strDummyItem & ", " & strProdDesc & ", " & Str(dblMin) & ", " & Str(dblPrice) & ", " & Str(dblCost) _
+                                   & ", " & Str(dblPurchase) & ", " & strItemQtys & ", " & strQtyBreak & ", " & strFilter _
                                    & ", 'Purchased', 0, 0, 0, 0, 0, 'T', 'Released', 0, 0, 0, 1, NULL, " & strCOGSAcct & ", " _
-                                   & StrAssetAcct & ", " & strSale & ", " & strPurchase & ", " & lngConvID & ", " & lngPreferedVendID & ", " & dblMax & " ) "
+                                   & StrAssetAcct & ", " & strSale & ", " & strPurchase & ", " & lngConvID & ", " & lngPreferedVendID & ", " & Str(dblMax) & " ) "
                             Else
                                 strINSERT_App = "INSERT INTO Products (ProductID, qbFullName, ProductName, ProductDescription, ReorderLevel, CustUnitPrice, " & _
                                    "StandardUnitPrice, UnitPrice, ItemType, UnitsOfMeasure, ItemFilter, Manufacturer, LeadTime, " & _
@@ -379,8 +378,8 @@ Partial Public Class ClsSBA
                                    "Released, PhysicalCount, DynamicCount, " & _
                                    "AvgUnitPrice, qbIsImported, " & _
                                    "Acct, COGSAcct, AssetAcct, IncomeAcct, ExpenseAcct) VALUES (" _
-                                   & strItemID & ", " & strItemID & ", " & strDummyItem & ", " & strProdDesc & ", " & dblMin & ", " & dblPrice & ", " & dblCost _
-                                   & ", " & dblPurchase & ", " & strItemQtys & ", " & strQtyBreak & ", " & strFilter _
+                                   & strItemID & ", " & strItemID & ", " & strDummyItem & ", " & strProdDesc & ", " & Str(dblMin) & ", " & Str(dblPrice) & ", " & Str(dblCost) _
+                                   & ", " & Str(dblPurchase) & ", " & strItemQtys & ", " & strQtyBreak & ", " & strFilter _
                                    & ", 'Purchased', 0, 0, 0, 0, 0, 'T', 'Released', 0, 0, 0, 1, NULL, " & strCOGSAcct & ", " _
                                    & StrAssetAcct & ", " & strSale & ", " & strPurchase & ") "
                             End If
@@ -392,26 +391,26 @@ Partial Public Class ClsSBA
                             Select Case AccountType
                                 Case AccountType.KitItem
                                     strINSERT_App = "UPDATE Products SET ProductName = " & strDummyItem & ", ProductDescription = " & strProdDesc _
-                                               & ", CustUnitPrice = " & dblPrice & ", UnitPrice = " & dblPurchase & ", StandardUnitPrice = " & dblCost & ", ItemType = " & strItemQtys _
+                                               & ", CustUnitPrice = " & Str(dblPrice) & ", UnitPrice = " & Str(dblPurchase) & ", StandardUnitPrice = " & Str(dblCost) & ", ItemType = " & strItemQtys _
                                                & ", Acct = NULL, COGSAcct = " & strCOGSAcct & ", AssetAcct = " & StrAssetAcct _
                                                & ", IncomeAcct = " & strSale & ", ExpenseAcct = " & strPurchase _
                                                & ", qbIsImported = 1 WHERE ProductID = " & strItemID & " "
                                 Case AccountType.InventoryItem
                                     strINSERT_App = "UPDATE Products SET ProductName = " & strDummyItem & ", ProductDescription = " & strProdDesc _
-                                               & ", ReorderLevel = " & dblMin _
-                                               & ", CustUnitPrice = " & dblPrice & ", UnitPrice = " & dblPurchase & ", StandardUnitPrice = " & dblCost & ", ItemType = " & strItemQtys _
+                                               & ", ReorderLevel = " & Str(dblMin) _
+                                               & ", CustUnitPrice = " & Str(dblPrice) & ", UnitPrice = " & Str(dblPurchase) & ", StandardUnitPrice = " & Str(dblCost) & ", ItemType = " & strItemQtys _
                                                & ", Acct = NULL, COGSAcct = " & strCOGSAcct & ", AssetAcct = " & StrAssetAcct _
                                                & ", IncomeAcct = " & strSale & ", ExpenseAcct = " & strPurchase _
                                                & ", qbIsImported = 1 WHERE ProductID = " & strItemID & " "
                                 Case AccountType.NonInventoryItem
                                     strINSERT_App = "UPDATE Products SET ProductName = " & strDummyItem & ", ProductDescription = " & strProdDesc _
-                                               & ", CustUnitPrice = " & dblPrice & ", UnitPrice = " & dblPurchase & ", StandardUnitPrice = " & dblCost & ", ItemType = " & strItemQtys _
+                                               & ", CustUnitPrice = " & Str(dblPrice) & ", UnitPrice = " & Str(dblPurchase) & ", StandardUnitPrice = " & Str(dblCost) & ", ItemType = " & strItemQtys _
                                                & ", Acct = NULL, COGSAcct = " & strCOGSAcct & ", AssetAcct = " & StrAssetAcct _
                                                & ", IncomeAcct = " & strSale & ", ExpenseAcct = " & strPurchase _
                                                & ", qbIsImported = 1 WHERE ProductID = " & strItemID & " "
                                 Case AccountType.ServiceItem
                                     strINSERT_App = "UPDATE Products SET ProductName = " & strDummyItem & ", ProductDescription = " & strProdDesc _
-                                               & ", CustUnitPrice = " & dblPrice & ", UnitPrice = " & dblPurchase & ", StandardUnitPrice = " & dblCost & ", ItemType = " & strItemQtys _
+                                               & ", CustUnitPrice = " & Str(dblPrice) & ", UnitPrice = " & Str(dblPurchase) & ", StandardUnitPrice = " & Str(dblCost) & ", ItemType = " & strItemQtys _
                                                & ", Acct = NULL, COGSAcct = " & strCOGSAcct & ", AssetAcct = " & StrAssetAcct _
                                                & ", IncomeAcct = " & strSale & ", ExpenseAcct = " & strPurchase _
                                                & ", qbIsImported = 1 WHERE ProductID = " & strItemID & " "

@@ -23,7 +23,7 @@ Partial Public Class ClsSBA
         Dim Insert_Query As String
         Dim Insert2_Query As String
         Dim SBAResult_Query As String
-        Dim sCurrencyUnit As String = Nothing
+        Dim sCurrencyUnit As String = "NULL"
         Dim qbIsImported As Boolean
 
 
@@ -110,6 +110,8 @@ Partial Public Class ClsSBA
 
                         End If
                         sBillToAddress = sBillToAddress1
+                        ' A second address line goes into the same field, on a line of its own.
+                        If sBillToAddress2 <> "NULL" Then sBillToAddress = """" & Replace(oCustomerVendorAddress.Address1 & vbCrLf & oCustomerVendorAddress.Address2, """", """""") & """"
 
                         If oCustomerVendorAddress.City.Length > 0 Then
                             sBillToCity = """" & Replace(oCustomerVendorAddress.City, """", """""") & """"

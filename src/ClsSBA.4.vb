@@ -194,6 +194,8 @@ Partial Public Class ClsSBA
                             End If
 
                             strVenAddress = strVenAddress1
+                            ' A second address line goes into the same field, on a line of its own.
+                            If strVenAddress2 IsNot Nothing Then strVenAddress = oMainAddress.Address1 & vbCrLf & strVenAddress2
 
                             If 0 < oMainAddress.City.Length Then
                                 'get the vendor's main city
@@ -296,9 +298,12 @@ Partial Public Class ClsSBA
                                 dbCommand.ExecuteNonQuery()
                             Catch ex As Exception
                                 Call DisplayErrorMsgs(ex, 0)
+                                ' The result row then logs the failure, not Added or Updated.
+                                strSqlCmd = "INSERT INTO saResult (Item, Description, [Action]) VALUES (?, ?, ?)"
+                                oLogParams = New Object() {strVenSupName, strVenContactName, "Failed - " & ex.Message}
                             End Try
 
-                            'Log the record as imported or updated
+                            'Log the record as imported, updated or failed
                             dbCommand = New System.Data.OleDb.OleDbCommand(strSqlCmd, dbConnection)
                             AddDbParameters(dbCommand, oLogParams)
                             Try

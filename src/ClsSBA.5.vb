@@ -162,11 +162,11 @@ Partial Public Class ClsSBA
                 rdBase1.Close()
                 If Not bSBA Then
                     cmd = "INSERT INTO SalesTaxRates ( TaxItemName, TaxItemDesc, TaxItemRate ) VALUES (" & _
-                        strTblRow & ", " & strv & ", " & decVal & ")"
+                        strTblRow & ", " & strv & ", " & Str(decVal) & ")"
                     strDesc = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & _
                         strTblRow & ", """ & decVal & " %"", ""Added"")"
                 Else
-                    cmd = "UPDATE SalesTaxRates SET TaxItemDesc = " & strv & ", TaxItemRate = " & decVal & _
+                    cmd = "UPDATE SalesTaxRates SET TaxItemDesc = " & strv & ", TaxItemRate = " & Str(decVal) & _
                         " WHERE TaxItemName = " & strTblRow
                     strDesc = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & _
                         strTblRow & ", """ & decVal & " %"", ""Updated"")"
@@ -229,13 +229,13 @@ Partial Public Class ClsSBA
                 rdBase1.Close()
                 If Not bSBA Then
                     cmd = "INSERT INTO SalesTaxRates ( TaxItemName, TaxItemDesc, TaxItemRate ) VALUES (" & _
-                        strTblRow & ", " & strDesc & ", " & decVal & ")"
+                        strTblRow & ", " & strDesc & ", " & Str(decVal) & ")"
                     ' strNm is reused here to hold the result-log statement.
                     strNm = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & _
                         strTblRow & ", """ & decVal & " %"", ""Added"")"
                 Else
                     cmd = "UPDATE SalesTaxRates SET TaxItemDesc = " & strDesc & _
-                        ", TaxItemRate = " & decVal & _
+                        ", TaxItemRate = " & Str(decVal) & _
                         " WHERE TaxItemName = " & strTblRow
                     strNm = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & _
                         strTblRow & ", """ & decVal & " %"", ""Updated"")"

@@ -231,8 +231,8 @@ Partial Public Class ClsSBA
                             strMemo1 = "NULL"
                             strMemo2 = " IS NULL "
                         End If
-                        ' Only the date part is used in the line filter below, formatted as
-                        ' MM/dd/yyyy inside # delimiters.
+                        ' Only the date part is used in the line filter and the export mark
+                        ' below, formatted as MM/dd/yyyy inside # delimiters.
                         datTransDate = rsADO4("TransactionDate")
 
                         'Create SQL string for selecting the receipt lines
@@ -251,7 +251,7 @@ Partial Public Class ClsSBA
                               "AND [Inventory Transactions].[TransferFromID] <> 10 " &
                               "AND ([Inventory Transactions].[IsExported] = 0 " &
                               " OR [Inventory Transactions].[IsExported] IS NULL) AND [Inventory Transactions].[TransactionDate] = #" &
-                              Format(datTransDate, "MM/dd/yyyy") & "# AND [Inventory Transactions].[PackingOrderID] " & strMemo2 &
+                              datTransDate.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "# AND [Inventory Transactions].[PackingOrderID] " & strMemo2 &
                               " ORDER BY [Inventory Transactions].[Control], [Inventory Transactions].[TransactionID]"
                         Else
                             strSQL =
@@ -265,7 +265,7 @@ Partial Public Class ClsSBA
                               "AND [Inventory Transactions].[TransferFromID] <> 10 " &
                               "AND ([Inventory Transactions].[IsExported] = 0  OR [Inventory Transactions].[IsExported] IS NULL) " &
                               "AND [Inventory Transactions].[TransactionDate] = #" &
-                              Format(datTransDate, "MM/dd/yyyy") &
+                              datTransDate.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) &
                               "# AND [Inventory Transactions].[PackingOrderID] " & strMemo2 &
                               " ORDER BY [Inventory Transactions].[Control], [Inventory Transactions].[TransactionID] "
                         End If
@@ -304,7 +304,7 @@ Partial Public Class ClsSBA
                                 objSbaBill.AllowLessThanQuantityInvoiced = True
 
                                 'If this is standard lines only, then use dumb labels. Otherwise, add metadata
-                                If strPackingOrderID <> "NULL" Then
+                                If strMemo1 <> "NULL" Then
                                     objSbaBill.FriendlyDocumentName = "Vendor Bill (ERPlite)"
                                     objSbaBill.ReferenceNumber = "ERPlite - " & strPO & " - " & strPackingOrderID
                                     objSbaBill.DocumentDisplayNumber = strPackingOrderID
@@ -461,14 +461,15 @@ Partial Public Class ClsSBA
 
                             '2=2. If no error, update new status IsExported in the Inventory Transactions table
                             If Not blnError Then
-                                ' The WHERE clause matches only on order and packing order. Every
-                                ' transaction sharing both values gets IsExported = 1 and today's
-                                ' date, whatever its TransactionDate or CustomerID.
+                                ' The WHERE clause matches on order, packing order and the receipt's
+                                ' date, as the line query does. Every transaction sharing these gets
+                                ' IsExported = 1 and today's date, whatever its CustomerID.
                                 strSQL = "UPDATE [Inventory Transactions] SET" &
                                     " [IsExported] = 1," &
-                                    " [qbExportedDate] = #" & Format(Now(), "MM/dd/yyyy") & "#" &
+                                    " [qbExportedDate] = #" & Now().ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "#" &
                                     " WHERE PurchaseOrderID = " & strPOcriteria &
-                                    " AND PackingOrderID " & strMemo2 & ";"
+                                    " AND PackingOrderID " & strMemo2 &
+                                    " AND TransactionDate = #" & datTransDate.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "#;"
 
                                 cmADO = New OleDb.OleDbCommand(strSQL, cnADO1)
                                 Try

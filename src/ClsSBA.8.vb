@@ -251,7 +251,7 @@ Partial Public Class ClsSBA
                                             ProposedSbaInvoice.AllowLessThanQuantityInvoiced = True
 
                                             'Set SbaInvoice's header properties
-                                            If PackingOrderID <> "NULL" Then
+                                            If PoItem <> "NULL" Then
                                                 ProposedSbaInvoice.FriendlyDocumentName = "Invoice (ERPlite)"
                                                 ProposedSbaInvoice.ReferenceNumber = "ERPlite - " & SalesOrderID & " - " & PackingOrderID
                                                 ProposedSbaInvoice.DocumentDisplayNumber = PackingOrderID
@@ -419,7 +419,7 @@ Partial Public Class ClsSBA
                                             ' SalesOrderID and PackingOrderID, so it marks every
                                             ' line of that pair, not only the lines the select
                                             ' returned.
-                                            SQL = "UPDATE [Inventory Transactions] SET [IsExported] = 1, [qbExportedDate] = #" & Format(Now, "MM/dd/yyyy") & "# WHERE SalesOrderID = " & SOItem & " AND PackingOrderID " & PackingOrderString2 & ";"
+                                            SQL = "UPDATE [Inventory Transactions] SET [IsExported] = 1, [qbExportedDate] = #" & Now.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "# WHERE SalesOrderID = " & SOItem & " AND PackingOrderID " & PackingOrderString2 & ";"
                                             Cmd = New OleDbCommand(SQL, Conn)
                                             Try
                                                 Cmd.ExecuteNonQuery()

@@ -134,7 +134,7 @@ Partial Public Class ClsSBA
         ' SBA 2006:
         key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Microsoft Small Business")
         If Not key Is Nothing Then
-            sb.Append(key.GetValue("InstallPath").ToString)
+            sb.Append(key.GetValue("InstallPath", "").ToString)
         Else
             ' SBA 1.0 version:
             key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Business Solutions eCRM")

@@ -17,9 +17,9 @@ Module RunMe
         Dim i As Integer = 0
 
         ' Each known switch reads the next argument as its value, so the index moves by two. An
-        ' unknown switch is reported and skipped alone.
+        ' unknown switch, or a last one with no value after it, is reported and skipped alone.
         Do While (i <= UBound(args))
-            Select Case args(i)
+            Select Case If(i < UBound(args), args(i), "")
                 Case "-c" ' Parent Process ID. 
                     processID = CLng(args(i + 1))
                     i = i + 2

@@ -240,9 +240,9 @@ Partial Public Class ClsSBA
             SW.Close()
             FS.Close()
         Catch ex As Exception
-            ' A failure to open or write the log is reported through the error dialog instead of
-            ' being thrown.
-            DisplayErrorMsgs(ex)
+            ' A failure to open or write the log is shown in the error dialog instead of being
+            ' thrown, and not logged again.
+            DisplayErrorMsgsString("Exception message: " & ex.Message, "Exception in ERPlite to SBA link (ERP.ClsSBA)")
         End Try
     End Sub
 

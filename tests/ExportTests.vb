@@ -53,18 +53,20 @@ Public Class ExportTests
             "('PO1', 'PK1', '2026-01-05 00:00:00', '12"" Pipe', 'Not a sale', 1, 1, 0, 0, 3, 0)," &
             "('PO1', 'PK2', '2026-01-09 00:00:00', 'Lost', 'Lost item', 1, 1, 1, 0, 1, 0)," &
             "('PO2', 'PK3', '2026-01-06 00:00:00', 'Paper', 'Paper', 3, 2, 1, 0, 1, NULL)," &
+            "('PO2', 'PK3', '2026-01-08 00:00:00', 'Paper', 'Paper', 1, 2, 1, 0, 1, 0)," &
             "('PO3', 'PK4', '2026-01-07 00:00:00', '12"" Pipe', 'Pipe', 1, 7.5, 1, 0, 1, 0)," &
             "('PO4', 'PK5', '2026-01-07 00:00:00', '12"" Pipe', 'Pipe', 1, 7.5, 1, 0, 1, 0)," &
             "('PO5', 'PK6', '2026-01-07 00:00:00', '12"" Pipe', 'Pipe', 1, 7.5, 1, 0, 1, 0);")
         Dim server As String = NewCompany()
-        Assert.Empty(Dialogs(Sub() NewSba(fe, server).ExportBills()))
-        Assert.Equal(New String() {"PO1|PK1|Added", "PO1|PK2|Failed - No item found in SBA by the given name ""Lost""", "PO2|PK3|Added",
+        ' Where the calendar is not the Gregorian one, the dates that the SQL names are still Gregorian.
+        Assert.Empty(Dialogs(Sub() InCulture("th-TH", Sub() NewSba(fe, server).ExportBills())))
+        Assert.Equal(New String() {"PO1|PK1|Added", "PO1|PK2|Failed - No item found in SBA by the given name ""Lost""", "PO2|PK3|Added", "PO2|PK3|Added",
                                    "PO3|All Receipt(s) for this PO|Failed - No vendor/supplier found in SBA by the given name ""Nobody Inc""."}, Results(fe))
         Assert.Equal("PO1 PK1 " & Today.ToString("yyyy-MM-dd") & "|PO2 PK3 " & Today.ToString("yyyy-MM-dd"),
                      Column(fe, "SELECT DISTINCT PurchaseOrderID || ' ' || PackingOrderID || ' ' || substr(qbExportedDate, 1, 10) AS x FROM [Inventory Transactions] WHERE IsExported = 1 ORDER BY x"))
-        Assert.Equal(New String() {"1|VendorBill|Pipe ""Works""|ERPlite - PO1 - PK1|PK1|2026-01-05", "2|VendorBill|Pipe ""Works""|ERPlite - PO2 - PK3|PK3|2026-01-06"},
+        Assert.Equal(New String() {"1|VendorBill|Pipe ""Works""|ERPlite - PO1 - PK1|PK1|2026-01-05", "2|VendorBill|Pipe ""Works""|ERPlite - PO2 - PK3|PK3|2026-01-06", "3|VendorBill|Pipe ""Works""|ERPlite - PO2 - PK3|PK3|2026-01-08"},
                      Fields(server, "Document", "ID", "Kind", "Account", "ReferenceNumber", "DocumentDisplayNumber", "FinancialDateTime").Select(Function(d) d.Substring(0, d.Length - d.Split("|"c).Last.Length + 10)))
-        Assert.Equal(New String() {"1|Comment|||||Deliver ""today""", "1|Item|12"" Pipe||10|7.5|Pipe", "2|GeneralLedgerAccount||Supplies|3|2|Paper"},
+        Assert.Equal(New String() {"1|Comment|||||Deliver ""today""", "1|Item|12"" Pipe||10|7.5|Pipe", "2|GeneralLedgerAccount||Supplies|3|2|Paper", "3|GeneralLedgerAccount||Supplies|1|2|Paper"},
                      Fields(server, "DocumentLine", "DocumentID", "LineType", "Item", "FinancialAccount", "Quantity", "UnitPrice", "Description"))
     End Sub
 
@@ -72,7 +74,7 @@ Public Class ExportTests
     Public Sub ExportInvoicesMakesOneInvoiceAPackingOrderWithItsItemKitDescriptionAndTaxLines()
         Dim fe As String = NewFrontEnd(sql:=InvoiceOrders)
         Dim server As String = NewCompany()
-        Assert.Empty(Dialogs(Sub() NewSba(fe, server).ExportInvoices()))
+        Assert.Empty(Dialogs(Sub() InCulture("th-TH", Sub() NewSba(fe, server).ExportInvoices())))
         Assert.Equal(New String() {"SO1|PK1|Added", "SO1|PK2|Failed - No Financial Account found in SBA by the given name ""No Such"".",
                                    "SO2|All Shipment(s) for this SO|Failed - No customer found in SBA by the given name ""Stranger""."}, Results(fe))
         Assert.Equal("SO1 PK1 " & Today.ToString("yyyy-MM-dd"), Column(fe, "SELECT DISTINCT SalesOrderID || ' ' || PackingOrderID || ' ' || substr(qbExportedDate, 1, 10) AS x FROM [Inventory Transactions] WHERE IsExported = 1"))

@@ -19,8 +19,9 @@ Public Class ImportTests
         Assert.Equal(New Object() {"A kit", 30.0, 30.0, 50.0}, {kit("ProductDescription"), kit("StandardUnitPrice"), kit("UnitPrice"), kit("CustUnitPrice")})
         Assert.Equal(" ", Row(fe, "SELECT ProductName FROM Products WHERE ProductID = 'Fitting'")(0))
 
+        ' The update runs where the decimal separator is a comma.
         Exec(fe, "UPDATE Products SET CustUnitPrice = 0")
-        Assert.Empty(Dialogs(Sub() NewSba(fe, server).ImportItems()))
+        Assert.Empty(Dialogs(Sub() InCulture("de-DE", Sub() NewSba(fe, server).ImportItems())))
         Assert.Equal(New String() {"12"" Pipe|Inventory Item|Updated", "Fitting|Service|Updated", "Gloves|Non-inventory Item|Updated", "Kit|Group|Updated"}, Results(fe))
         Assert.Equal(12.75, Row(fe, "SELECT CustUnitPrice FROM Products WHERE ProductID = '12"" Pipe'")(0))
         Assert.Equal(4L, Row(fe, "SELECT count(*) FROM Products")(0))
@@ -30,7 +31,8 @@ Public Class ImportTests
     Public Sub ImportItemsOnAProFrontEndMakesTheUnitAndItsConversionOnceAndUsesTheDefaults()
         Dim fe As String = NewFrontEnd(pro:=True, sql:="INSERT INTO DefaultValues VALUES ('ItemMaster', 'SerialLotTypeDefault', 3), ('ItemMaster', 'LotQuantityDefault', 5);")
         Dim server As String = NewCompany()
-        Assert.Empty(Dialogs(Sub() NewSba(fe, server).ImportItems()))
+        ' The first run is where the decimal separator is a comma.
+        Assert.Empty(Dialogs(Sub() InCulture("de-DE", Sub() NewSba(fe, server).ImportItems())))
         Assert.Empty(Dialogs(Sub() NewSba(fe, server).ImportItems()))
         Assert.Equal("each", Row(fe, "SELECT group_concat(UnitOfMeasure) FROM UnitsOfMeasure")(0))
         Dim conversion As DataRow = Row(fe, "SELECT count(*), ConversionID, ConversionFactor, UofMFromID = UofMToID, UofMToID = (SELECT UofMID FROM UnitsOfMeasure) FROM UofMConversion")
@@ -46,10 +48,11 @@ Public Class ImportTests
             "INSERT INTO CustomersExtraShipTo (CustomerID, City, [Default]) VALUES (7, 'Old town', -1), (7, 'Depot', 0);")
         Assert.Empty(Dialogs(Sub() NewSba(fe, NewCompany()).ImportCustomers()))
         Assert.Equal(New String() {"Acme ""Best""|Ann O'Neil|Added", "Bay||Updated"}, Results(fe))
+        Dim street As String = "1 Main St" & vbCrLf & "Suite 2"
         Dim acme As DataRow = Row(fe, "SELECT * FROM Customers WHERE CustomerName = 'Acme ""Best""'")
-        Assert.Equal(New Object() {"Ann O'Neil", "1 Main St", "Springfield", "IL", "United States", "62701", "555-0100", "555-0101", "orders@acme.example", "Ann O'Neil", "1 Main St", "555-0100", "Euro", 1L},
+        Assert.Equal(New Object() {"Ann O'Neil", street, "Springfield", "IL", "United States", "62701", "555-0100", "555-0101", "orders@acme.example", "Ann O'Neil", street, "555-0100", "Euro", 1L},
                      {acme("ContactName(billto)"), acme("Address(billto)"), acme("City(billto)"), acme("StateOrProvince(billto)"), acme("Country(billto)"), acme("PostalCode(billto)"), acme("PhoneNumber(billto)"), acme("FaxNumber(billto)"), acme("Email(billto)"), acme("ContactName"), acme("Address"), acme("PhoneNumber"), acme("CurrencyUnit"), acme("qbIsImported")})
-        Assert.Equal(New Object() {acme("CustomerID"), "1 Main St", "Springfield", -1L}, Row(fe, "SELECT CustomerID, Address, City, [Default] FROM CustomersExtraShipTo WHERE CustomerID <> 7").ItemArray)
+        Assert.Equal(New Object() {acme("CustomerID"), street, "Springfield", -1L}, Row(fe, "SELECT CustomerID, Address, City, [Default] FROM CustomersExtraShipTo WHERE CustomerID <> 7").ItemArray)
         Assert.Equal(New Object() {DBNull.Value, "Yen", 1L}, Row(fe, "SELECT City, CurrencyUnit, qbIsImported FROM Customers WHERE CustomerID = 7").ItemArray)
         Assert.Equal("-1:|0:Depot", Row(fe, "SELECT group_concat([Default] || ':' || ifnull(City, ''), '|') FROM (SELECT * FROM CustomersExtraShipTo WHERE CustomerID = 7 ORDER BY [Default])")(0))
         Assert.Equal(2L, Row(fe, "SELECT count(*) FROM Customers")(0))
@@ -60,7 +63,7 @@ Public Class ImportTests
         Dim fe As String = NewFrontEnd(sql:="INSERT INTO Suppliers (SupplierName, PhoneNumber, CurrencyUnit) VALUES ('Mill', '000', 'Yen');")
         Assert.Empty(Dialogs(Sub() NewSba(fe, NewCompany()).ImportVendors()))
         Assert.Equal(New String() {"Mill||Updated", "Pipe ""Works""|Raj|Added"}, Results(fe))
-        Assert.Equal(New Object() {"Raj", "40 Mill Lane", "Gary", "IN", DBNull.Value, "46401", "555-0111", "555-0112", "sales@pipes.example", "United States of America Dollar", 1L},
+        Assert.Equal(New Object() {"Raj", "40 Mill Lane" & vbCrLf & "Unit 4", "Gary", "IN", DBNull.Value, "46401", "555-0111", "555-0112", "sales@pipes.example", "United States of America Dollar", 1L},
                      Row(fe, "SELECT ContactName, Address, City, StateOrProvince, Country, PostalCode, PhoneNumber, FaxNumber, Email, CurrencyUnit, qbIsImported FROM Suppliers WHERE SupplierName = 'Pipe ""Works""'").ItemArray)
         ' Mill's only phone is a business phone, and vendors keep their work phone.
         Assert.Equal(New Object() {DBNull.Value, "Yen", 1L}, Row(fe, "SELECT PhoneNumber, CurrencyUnit, qbIsImported FROM Suppliers WHERE SupplierName = 'Mill'").ItemArray)
@@ -88,6 +91,10 @@ Public Class ImportTests
         Assert.Equal(New String() {"Exempt ""food""|Non-Taxable|Added", "Taxable|Taxable|Updated", "County|1.11111 %|Updated", "State|6.33333 %|Added", "Both|7.4444 %|Added"}, Results(fe))
         Assert.Equal("Exempt ""food"":false|Taxable:true", Row(fe, "SELECT group_concat(TaxItemName || ':' || Members, '|') FROM (SELECT * FROM SalesTaxCodes ORDER BY TaxItemName)")(0))
         Assert.Equal("Both:State^County^:7.4444|County::1.11111|State:State ""sales"" tax:6.33333", Row(fe, "SELECT group_concat(TaxItemName || ':' || ifnull(TaxItemDesc, '') || ':' || TaxItemRate, '|') FROM (SELECT * FROM SalesTaxRates ORDER BY TaxItemName)")(0))
+        ' The update runs where the decimal separator is a comma.
+        Exec(fe, "UPDATE SalesTaxRates SET TaxItemRate = 0")
+        Assert.Empty(Dialogs(Sub() InCulture("de-DE", Sub() NewSba(fe, server).ImportTaxes())))
+        Assert.Equal("7.4444|1.11111|6.33333", Row(fe, "SELECT group_concat(TaxItemRate, '|') FROM (SELECT * FROM SalesTaxRates ORDER BY TaxItemName)")(0))
     End Sub
 
     <Fact>

@@ -17,4 +17,14 @@ Public Class LogOnTests
         Assert.EndsWith("ERP's SbaLogOn() function --END--" & Environment.NewLine, log)
     End Sub
 
+    <Fact>
+    Public Sub ALogThatCannotBeWrittenIsReportedAndTheErrorStillShown()
+        Dim fe As String = NewFrontEnd()
+        Directory.CreateDirectory(fe & ".SBA_Errors.log")
+        Dim shown = Dialogs(Sub() NewSba(fe, NewFolder(), "Nobody").ImportPaymentTerms())
+        Assert.Equal(3, shown.Count)
+        Assert.Contains(fe & ".SBA_Errors.log", shown(1))
+        Assert.Contains("No company database ""Nobody""", shown(2))
+    End Sub
+
 End Class

@@ -124,6 +124,17 @@ Public Module TestSupport
         Return seen
     End Function
 
+    ' Runs the job with the regional settings of the named culture, as on a machine set up so.
+    Public Sub InCulture(ByVal name As String, ByVal job As Action)
+        Dim before As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(name)
+        Try
+            job()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = before
+        End Try
+    End Sub
+
     ' RunMe run with these switches, FE standing for the front end; gives back the dialogs shown.
     Public Function RunMain(ByVal fe As String, ByVal args As String) As List(Of String)
         Return Dialogs(Sub() RunMe.Main(args.Split(" "c).Select(Function(a) If(a = "FE", fe, a)).ToArray()))
