@@ -420,7 +420,7 @@ Partial Public Class ClsSBA
                                 If rsADO3 IsNot Nothing AndAlso
                                     Not rsADO3.IsClosed Then rsADO3.Close()
 
-                                If Not 0 <> 0 Then
+                                If Not PROMPTALLERRORS Then
                                     strErrMsg = ex.Message
                                 Else
                                     DisplayErrorMsgs(ex, 0)
@@ -495,7 +495,7 @@ Partial Public Class ClsSBA
                 If rsADO4 IsNot Nothing AndAlso
                     Not rsADO4.IsClosed Then rsADO4.Close()
 
-                If Not 0 <> 0 Then
+                If Not PROMPTALLERRORS Then
                     strErrMsg = ex.Message
                 Else
                     DisplayErrorMsgs(ex, 0)
@@ -532,8 +532,7 @@ DelObjects_AllReceiptsFor_PO:
         End Try
 
         'Logout SBA try
-        If Not SbaLogOff() Then
-        End If
+        SbaLogOff()
 
 ' Reached directly when a connection or the logon fails. Closes whichever connections were opened.
 Exit_ExportBills:

@@ -468,8 +468,7 @@ Partial Public Class ClsSBA
                 End Try
 
                 ' The result is ignored because SbaLogOff reports its own failure.
-                If Not SbaLogOff() Then
-                End If
+                SbaLogOff()
 
 #End Region
             End If

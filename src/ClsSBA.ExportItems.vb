@@ -404,9 +404,7 @@ Partial Public Class ClsSBA
                     Catch x As Exception
                         DisplayErrorMsgs(x, 0)
                     End Try
-                    If Not SbaLogOff() Then
-
-                    End If
+                    SbaLogOff()
                 End If 'success logon or initialization
             End If 'cnnFromValid
 

@@ -308,9 +308,7 @@ Partial Public Class ClsSBA
 
                 End Try
 
-                If SbaLogOff() = False Then
-                    'nop
-                End If
+                SbaLogOff()
 
             End If
         End If

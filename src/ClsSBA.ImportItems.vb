@@ -441,8 +441,7 @@ Partial Public Class ClsSBA
                 End Try
 
                 ' The log-off result is ignored.
-                If Not SbaLogOff() Then
-                End If
+                SbaLogOff()
 
             End If
 

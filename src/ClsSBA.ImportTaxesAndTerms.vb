@@ -260,8 +260,7 @@ Partial Public Class ClsSBA
         '
         'logoff
         '
-        If Not SbaLogOff() Then
-        End If
+        SbaLogOff()
 
         End If
 
@@ -377,8 +376,7 @@ Partial Public Class ClsSBA
         '
         'logoff
         '
-        If Not SbaLogOff() Then
-        End If
+        SbaLogOff()
 
         End If
 

@@ -319,8 +319,7 @@ Partial Public Class ClsSBA
                     End Try
 
                     'log off the CRE
-                    If Not SbaLogOff() Then
-                    End If
+                    SbaLogOff()
                 End If 'SbaLogOn()
             End If 'Connection Block
 
@@ -558,8 +557,7 @@ Partial Public Class ClsSBA
                     End Try
 
                     'log off the CRE
-                    If Not SbaLogOff() Then
-                    End If
+                    SbaLogOff()
 
                     'remove all flawed records at import level
                     Try

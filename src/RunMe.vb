@@ -45,8 +45,7 @@ Module RunMe
         Loop
 
         ' -1 means no -c switch was given, so ParentProcessID is left as it is.
-        If (processID = -1) Then
-        Else
+        If processID <> -1 Then
             mSBA.ParentProcessID = processID
         End If
 
