@@ -14,11 +14,9 @@ Partial Public Class ClsSBA
         ' TransactionDate and PackingOrderID pair on that order. Three nested readers walk orders,
         ' then receipts, then lines. Every failure is logged to saResult, and the loop carries on
         ' with the next receipt or order.
-        Const ProcName As String = "ExportBills"
 
         Dim strSQL As String
         Dim strTemp As String
-        Dim strError As String
         Dim strMemo1 As String
         Dim strMemo2 As String
         Dim strCriteria As String
@@ -46,9 +44,7 @@ Partial Public Class ClsSBA
         Dim FINAccountNo As String
         Dim objFinAcct As IFinancialAccount
         Dim objSbaSupplier As IVendorAccount
-        Dim FailedStepMsg As String
         Dim objItem As IItemAccount
-        Dim strQuo As String
 
         'Clear lstbxResult
         ClearTableData("saResult")

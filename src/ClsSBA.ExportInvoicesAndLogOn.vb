@@ -15,10 +15,6 @@ Imports Microsoft.Win32
 
 Partial Public Class ClsSBA
 
-#Region "Variables"
-
-#End Region
-
 #Region "Reentrancy Variables to Cover Code Paths"
     'There are 3 ways that error handling can be reentered:
     '  1) An error results and DisplayErrorMsgs needs to show it but DisplayErrorMsgs contains an error
@@ -508,8 +504,8 @@ Partial Public Class ClsSBA
 
         ' Notify holds the number of the last step reached. It is put into the failure message to
         ' show how far the logon got.
-        Dim Notify As String = CStr(0)
-        Notify = CStr(1) '~~> 1.(need to assign installPath to this variable)
+        Dim Notify As String = "0"
+        Notify = "1" '~~> 1.(need to assign installPath to this variable)
 #End Region
 
 #Region "Attempt to Logoff of any Existing Instance of SBA"
@@ -523,7 +519,7 @@ Partial Public Class ClsSBA
         End If
 #End Region
 
-        Notify = CStr(2) '~~> 2.(need to assign previousSbaInstance to nothing)
+        Notify = "2" '~~> 2.(need to assign previousSbaInstance to nothing)
 
         ' This is set before the attempt, so SbaLogOff knows a logon was tried. Only
         ' mSbaLogOnSucceeded gates the actual LogOff call.
@@ -535,32 +531,32 @@ Partial Public Class ClsSBA
 
         'Get the file path for the SBA assembly
         Try
-            Notify = CStr(3) '~~> 3.(needs to get the Installpath)
+            Notify = "3" '~~> 3.(needs to get the Installpath)
             ProgramFilesPath = GetInstallPath()
 
             'Try connecting to the SBA instance
-            Notify = CStr(4) '~~> 4.(creates assembly using Instalpath from above)
+            Notify = "4" '~~> 4.(creates assembly using Instalpath from above)
             ' The SDK assembly is loaded from the installed path at runtime, and the instance is
             ' created by type name. CreateInstance returns Nothing if the type is not found, and
             ' the LogOn call then fails at step 7.
             ass = System.Reflection.Assembly.LoadFrom(ProgramFilesPath)
 
             'create Sba Instance using the assembly
-            Notify = CStr(5) '~~> 5.(creates SBA instance using assembly created above)
+            Notify = "5" '~~> 5.(creates SBA instance using assembly created above)
             mSbaInstance = CType(ass.CreateInstance("Microsoft.BusinessSolutions.SmallBusinessAccounting.SmallBusinessInstance"), ISmallBusinessInstance)
-            Notify = CStr(6) '~~> 6. (if SBA instance is created successfully, next step is to logon to it)
+            Notify = "6" '~~> 6. (if SBA instance is created successfully, next step is to logon to it)
             Try
                 'Actual log on
-                Notify = CStr(7) '~~> 7.(Logon to SBA instance using Server Name and Database Name as parameters)
+                Notify = "7" '~~> 7.(Logon to SBA instance using Server Name and Database Name as parameters)
                 ' The database name is passed first and the server name second.
                 mSbaInstance.LogOn(Me.mDatabaseName, Me.mServerName)
 
-                Notify = CStr(8)
+                Notify = "8"
 
                 mSbaLogOnSucceeded = True
                 SbaLogOn = True
 
-                Notify = CStr(9)
+                Notify = "9"
 
             Catch ex As Exception
                 ' A failed logon leaves mSbaInstance set but mSbaLogOnSucceeded False, so

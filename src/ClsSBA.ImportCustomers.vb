@@ -24,7 +24,6 @@ Partial Public Class ClsSBA
         Dim Insert2_Query As String
         Dim SBAResult_Query As String
         Dim sCurrencyUnit As String = "NULL"
-        Dim qbIsImported As Boolean
 
 
         oConnection.ConnectionString = feConnectionString
@@ -87,12 +86,6 @@ Partial Public Class ClsSBA
                         Dim sBillToFax As String = "NULL"
                         Dim sBillToEmail As String = "NULL"
                         Dim sBillToAddress As String
-                        Dim sContactName As String
-                        Dim sAddress As Object
-                        Dim sCity As String
-                        Dim sState As String
-                        Dim sCountry As String
-                        Dim sPostalCode As String
 
                         If Not IsNothing(oCustomerAccount.GetPrimaryContact()) Then
                             If oCustomerAccount.GetPrimaryContact().Name.Length > 0 Then
@@ -149,15 +142,6 @@ Partial Public Class ClsSBA
 
                         End If
 
-                        sContactName = sPrimaryContactName
-                        sAddress = sBillToAddress
-                        sCity = sBillToCity
-                        sState = sBillToState
-                        sCountry = sBillToCountry
-                        sPostalCode = sBillToPostalCode
-
-                        qbIsImported = Not oCustomerAccount.Active
-
                         sQuery = "SELECT CustomerID " & _
                                  " FROM Customers " & _
                                  "Where Customers.CustomerName = " & sAccountName & ""
@@ -195,8 +179,8 @@ Partial Public Class ClsSBA
                                     "VALUES (" & sAccountName & ", " & sPrimaryContactName & ", " & sBillToAddress _
                                     & ", " & sBillToCity & ", " & sBillToState & ", " & sBillToCountry _
                                     & ", " & sBillToPostalCode & ", " & sBillToPhone & ", " & sBillToFax & _
-                                    ", " & sBillToEmail & ", " & sContactName & ", " & sAddress & ", " & sCity & ", " & sState & _
-                                    ", " & sCountry & ", " & sPostalCode & ", " & sBillToPhone & ", " & sBillToFax & _
+                                    ", " & sBillToEmail & ", " & sPrimaryContactName & ", " & sBillToAddress & ", " & sBillToCity & ", " & sBillToState & _
+                                    ", " & sBillToCountry & ", " & sBillToPostalCode & ", " & sBillToPhone & ", " & sBillToFax & _
                                     ", " & sBillToEmail & ", " & sCurrencyUnit & ", 1 )"
 
                             Insert2_Query = "INSERT INTO CustomersExtraShipTo " & _
@@ -212,12 +196,12 @@ Partial Public Class ClsSBA
                                         "[Default], " & _
                                         "CustomerID) " & _
                                         "SELECT " & _
-                                        sContactName & ", " & _
-                                        sAddress & ", " & _
-                                        sCity & ", " & _
-                                        sState & ", " & _
-                                        sCountry & ", " & _
-                                        sPostalCode & ", " & _
+                                        sPrimaryContactName & ", " & _
+                                        sBillToAddress & ", " & _
+                                        sBillToCity & ", " & _
+                                        sBillToState & ", " & _
+                                        sBillToCountry & ", " & _
+                                        sBillToPostalCode & ", " & _
                                         sBillToPhone & ", " & _
                                         sBillToFax & ", " & _
                                         sBillToEmail & ", " & _
@@ -227,7 +211,7 @@ Partial Public Class ClsSBA
 
                             SBAResult_Query = "INSERT INTO saResult" & _
                             " (Item, Description, [Action])" & _
-                            " VALUES (" & sAccountName & ", " & sContactName & ", ""Added"")"
+                            " VALUES (" & sAccountName & ", " & sPrimaryContactName & ", ""Added"")"
 
                         Else
 
@@ -241,12 +225,12 @@ Partial Public Class ClsSBA
                             "[PhoneNumber(billto)] = " & sBillToPhone & ", " & _
                             "[FaxNumber(billto)] = " & sBillToFax & ", " & _
                             "[Email(billto)] = " & sBillToEmail & ", " & _
-                            "ContactName = " & sContactName & ", " & _
-                            "Address = " & sAddress & ", " & _
-                            "City = " & sCity & ", " & _
-                            "StateOrProvince = " & sState & ", " & _
-                            "Country = " & sCountry & ", " & _
-                            "PostalCode = " & sPostalCode & ", " & _
+                            "ContactName = " & sPrimaryContactName & ", " & _
+                            "Address = " & sBillToAddress & ", " & _
+                            "City = " & sBillToCity & ", " & _
+                            "StateOrProvince = " & sBillToState & ", " & _
+                            "Country = " & sBillToCountry & ", " & _
+                            "PostalCode = " & sBillToPostalCode & ", " & _
                             "PhoneNumber = " & sBillToPhone & ", " & _
                             "FaxNumber = " & sBillToFax & ", " & _
                             "Email = " & sBillToEmail & ", " & _
@@ -255,12 +239,12 @@ Partial Public Class ClsSBA
 
                             Insert2_Query = "UPDATE CustomersExtraShipTo " & _
                             "INNER JOIN Customers ON CustomersExtraShipTo.CustomerID = Customers.CustomerID " & _
-                            "SET CustomersExtraShipTo.ContactName = " & sContactName & ", " & _
-                            "CustomersExtraShipTo.Address = " & sAddress & ", " & _
-                            "CustomersExtraShipTo.City = " & sCity & ", " & _
-                            "CustomersExtraShipTo.StateOrProvince = " & sState & ", " & _
-                            "CustomersExtraShipTo.Country = " & sCountry & ", " & _
-                            "CustomersExtraShipTo.PostalCode = " & sPostalCode & ", " & _
+                            "SET CustomersExtraShipTo.ContactName = " & sPrimaryContactName & ", " & _
+                            "CustomersExtraShipTo.Address = " & sBillToAddress & ", " & _
+                            "CustomersExtraShipTo.City = " & sBillToCity & ", " & _
+                            "CustomersExtraShipTo.StateOrProvince = " & sBillToState & ", " & _
+                            "CustomersExtraShipTo.Country = " & sBillToCountry & ", " & _
+                            "CustomersExtraShipTo.PostalCode = " & sBillToPostalCode & ", " & _
                             "CustomersExtraShipTo.PhoneNumber = " & sBillToPhone & ", " & _
                             "CustomersExtraShipTo.FaxNumber = " & sBillToFax & ", " & _
                             "CustomersExtraShipTo.Email = " & sBillToEmail & " " & _
@@ -269,7 +253,7 @@ Partial Public Class ClsSBA
 
                             SBAResult_Query = "INSERT INTO saResult" & _
                             " (Item, Description, [Action])" & _
-                            " VALUES (" & sAccountName & ", " & sContactName & ", ""Updated"")"
+                            " VALUES (" & sAccountName & ", " & sPrimaryContactName & ", ""Updated"")"
 
                         End If
 

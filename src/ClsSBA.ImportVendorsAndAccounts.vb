@@ -63,14 +63,6 @@ Partial Public Class ClsSBA
         Dim bVenInactive As Boolean
         Dim strVenCurr As String
 
-        'values used by the update statement
-        Dim strUpdContactName As String
-        Dim oUpdAddress As Object
-        Dim strUpdCity As String
-        Dim strUpdState As String
-        Dim strUpdCountry As String
-        Dim strUpdZipcode As String
-
         Dim oVendorView As SBATLB.IVendorAccountView
         Dim oVendorDataView As System.Data.DataView
         Dim oVendorDataRowView As System.Data.DataRowView
@@ -236,13 +228,6 @@ Partial Public Class ClsSBA
                                 strVenEmail = CType(oVendor, SBATLB.ICustomerVendorAccount).CustomerVendorEmails().GetByType(SBATLB.CustomerVendorEmailType.Work).EmailAddress
                             End If
 
-                            strUpdContactName = strVenContactName
-                            oUpdAddress = strVenAddress
-                            strUpdCity = strVenCity
-                            strUpdState = strVenState
-                            strUpdCountry = strVenCountry
-                            strUpdZipcode = strVenZipcode
-
                             'Inverting the Active field for the QB system
                             bVenInactive = Not oVendor.Active
 
@@ -284,11 +269,11 @@ Partial Public Class ClsSBA
                                          "PostalCode = ?, PhoneNumber = ?, FaxNumber = ?, Email = ?, qbIsImported = 1 WHERE Suppliers.SupplierName = ?"
                                 ' Nine SET values first and SupplierName last for the WHERE
                                 ' marker; CurrencyUnit is not in the SET list.
-                                oSqlParams = New Object() {strUpdContactName, oUpdAddress, strUpdCity, strUpdState, strUpdCountry, strUpdZipcode, strVenPhone1, strVenFax, strVenEmail, strVenSupName}
+                                oSqlParams = New Object() {strVenContactName, strVenAddress, strVenCity, strVenState, strVenCountry, strVenZipcode, strVenPhone1, strVenFax, strVenEmail, strVenSupName}
 
                                 'set the result description
                                 strSqlCmd = "INSERT INTO saResult (Item, Description, [Action]) VALUES (?, ?, ""Updated"")"
-                                oLogParams = New Object() {strVenSupName, strUpdContactName}
+                                oLogParams = New Object() {strVenSupName, strVenContactName}
                             End If
 
                             Dim dbCommand As New System.Data.OleDb.OleDbCommand(strSql, dbConnection)
@@ -369,7 +354,6 @@ Partial Public Class ClsSBA
         'SQL variables for the ChartofAccounts table
         Dim strFinAccID As String
         Dim strFinAccName As String
-        Dim strSbaFullAccountName As String
         Dim strFinAccFullName As String
         Dim strFinAccNum As String
         Dim strFinAccDesc As String
@@ -447,14 +431,10 @@ Partial Public Class ClsSBA
                             strFinAccName = sAccountName
 
                             'the full name is the plain account name
-                            strSbaFullAccountName = sAccountName
                             strFinAccFullName = strFinAccName
 
                             'get the account type name
-                            Dim sAccountTypeName As String = oAccount.FinancialAccountType.ToString
-
-                            'populate the account type field
-                            strFinAccType = sAccountTypeName
+                            strFinAccType = oAccount.FinancialAccountType.ToString
 
                             'get the account number
                             Dim sAccountNumber As String = CType(oAccount, SBATLB.IAccount).DisplayNumber
@@ -474,12 +454,11 @@ Partial Public Class ClsSBA
                             End If
 
                             'concatenating the number to the name for import to QB, making the name searchable by number and name in QB
-                            Dim sBinatedName As String = sAccountNumber & " - " & sAccountName
                             ' AccID is the match key, built from number and name; e.g. number
                             ' "1000" and name "Cash" give "1000 - Cash". Renumbering or renaming
                             ' an account in SBA therefore inserts a new row instead of updating
                             ' the old one, and an account with no number gets " - Cash".
-                            strFinAccID = sBinatedName
+                            strFinAccID = sAccountNumber & " - " & sAccountName
 
                             'look for previously-imported accounts, and update instead of re-importing w/NULL
                             acctExistsSql = "SELECT AccID FROM ChartOfAccounts WHERE AccID = ?"

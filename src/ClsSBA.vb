@@ -1,7 +1,4 @@
 Imports Microsoft.BusinessSolutions.SmallBusinessAccounting
-Imports System.Runtime.InteropServices
-
-Imports SBAIAPI
 
 Partial Public Class ClsSBA
 

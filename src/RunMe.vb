@@ -1,6 +1,4 @@
 Module RunMe
-    Private mParentProcessID As Long
-    Private mParentProcess As Process
     Private mSBA As ClsSBA
 
     Public Sub Main(ByVal args() As String)
@@ -13,7 +11,6 @@ Module RunMe
         Dim accessVersion As Integer = -1
         Dim frontEndPath As String = ""
         Dim sbaProcess As String = ""
-        Dim company As String = ""
         Dim i As Integer = 0
 
         ' Each known switch reads the next argument as its value, so the index moves by two. An
