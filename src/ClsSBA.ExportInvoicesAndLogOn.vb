@@ -137,7 +137,7 @@ Partial Public Class ClsSBA
                     While MainRs.Read
 
                         Dim Rec As Boolean
-                        Dim Err_Renamed As String
+                        Dim ErrorMessage As String
 
                         Try
                             SalesOrderID = MainRs("SalesOrderID").ToString 'Get next line number
@@ -372,13 +372,13 @@ Partial Public Class ClsSBA
 
                                         Catch ex As Exception
                                             ' Rec controls both the saResult text and whether the
-                                            ' lines get marked. Err_Renamed carries the message
+                                            ' lines get marked. ErrorMessage carries the message
                                             ' into the failure row.
                                             Rec = True
 
                                             If SecondLevelNestedRs IsNot Nothing AndAlso Not SecondLevelNestedRs.IsClosed Then SecondLevelNestedRs.Close()
 
-                                            Err_Renamed = ex.Message
+                                            ErrorMessage = ex.Message
 
                                             If ProposedSbaInvoice IsNot Nothing Then
                                                 ProposedSbaInvoice.Delete()
@@ -393,7 +393,7 @@ Partial Public Class ClsSBA
                                             ' message can be stored as a literal. Each packing
                                             ' order gets exactly one result row, whether it was
                                             ' added or failed.
-                                            SQL = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & SOItem & ", " & PoItem & ", ""Failed - " & Replace(Err_Renamed, """", """""") & """)"
+                                            SQL = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & SOItem & ", " & PoItem & ", ""Failed - " & Replace(ErrorMessage, """", """""") & """)"
                                         Else
                                             SQL = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & SOItem & ", " & PoItem & ", ""Added"")"
                                         End If
@@ -436,10 +436,10 @@ Partial Public Class ClsSBA
                             If SecondLevelNestedRs IsNot Nothing AndAlso Not SecondLevelNestedRs.IsClosed Then SecondLevelNestedRs.Close()
                             If FirstLevelNestedRs IsNot Nothing AndAlso Not FirstLevelNestedRs.IsClosed Then FirstLevelNestedRs.Close()
 
-                            Err_Renamed = ex.Message
+                            ErrorMessage = ex.Message
 
                             '''Insert Invoice from Shipped Lots
-                            SQL = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & SOItem & ", 'All Shipment(s) for this SO', ""Failed - " & Replace(Err_Renamed, """", """""") & """)"
+                            SQL = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & SOItem & ", 'All Shipment(s) for this SO', ""Failed - " & Replace(ErrorMessage, """", """""") & """)"
                             Dim Cmd As New OleDbCommand(SQL, Conn)
                             Try
                                 Cmd.ExecuteNonQuery()
@@ -497,15 +497,15 @@ Partial Public Class ClsSBA
         mInSbaLogOn = True
 
         SbaLogOn = False
-        Dim ProgramFilesPath As String = ""
+        Dim AssemblyPath As String = ""
 
 
 #Region "Value Initalization"
 
-        ' Notify holds the number of the last step reached. It is put into the failure message to
+        ' LogOnStep holds the number of the last step reached. It is put into the failure message to
         ' show how far the logon got.
-        Dim Notify As String = "0"
-        Notify = "1" '~~> 1.(need to assign installPath to this variable)
+        Dim LogOnStep As String = "0"
+        LogOnStep = "1" '~~> 1.(need to assign installPath to this variable)
 #End Region
 
 #Region "Attempt to Logoff of any Existing Instance of SBA"
@@ -519,7 +519,7 @@ Partial Public Class ClsSBA
         End If
 #End Region
 
-        Notify = "2" '~~> 2.(need to assign previousSbaInstance to nothing)
+        LogOnStep = "2" '~~> 2.(need to assign previousSbaInstance to nothing)
 
         ' This is set before the attempt, so SbaLogOff knows a logon was tried. Only
         ' mSbaLogOnSucceeded gates the actual LogOff call.
@@ -527,36 +527,36 @@ Partial Public Class ClsSBA
 
         ' In order to run the SBA extension code the code needs to reference the SBA objects
 
-        Dim ass As System.Reflection.Assembly
+        Dim SbaAssembly As System.Reflection.Assembly
 
         'Get the file path for the SBA assembly
         Try
-            Notify = "3" '~~> 3.(needs to get the Installpath)
-            ProgramFilesPath = GetInstallPath()
+            LogOnStep = "3" '~~> 3.(needs to get the Installpath)
+            AssemblyPath = GetInstallPath()
 
             'Try connecting to the SBA instance
-            Notify = "4" '~~> 4.(creates assembly using Instalpath from above)
+            LogOnStep = "4" '~~> 4.(creates assembly using Instalpath from above)
             ' The SDK assembly is loaded from the installed path at runtime, and the instance is
             ' created by type name. CreateInstance returns Nothing if the type is not found, and
             ' the LogOn call then fails at step 7.
-            ass = System.Reflection.Assembly.LoadFrom(ProgramFilesPath)
+            SbaAssembly = System.Reflection.Assembly.LoadFrom(AssemblyPath)
 
             'create Sba Instance using the assembly
-            Notify = "5" '~~> 5.(creates SBA instance using assembly created above)
-            mSbaInstance = CType(ass.CreateInstance("Microsoft.BusinessSolutions.SmallBusinessAccounting.SmallBusinessInstance"), ISmallBusinessInstance)
-            Notify = "6" '~~> 6. (if SBA instance is created successfully, next step is to logon to it)
+            LogOnStep = "5" '~~> 5.(creates SBA instance using assembly created above)
+            mSbaInstance = CType(SbaAssembly.CreateInstance("Microsoft.BusinessSolutions.SmallBusinessAccounting.SmallBusinessInstance"), ISmallBusinessInstance)
+            LogOnStep = "6" '~~> 6. (if SBA instance is created successfully, next step is to logon to it)
             Try
                 'Actual log on
-                Notify = "7" '~~> 7.(Logon to SBA instance using Server Name and Database Name as parameters)
+                LogOnStep = "7" '~~> 7.(Logon to SBA instance using Server Name and Database Name as parameters)
                 ' The database name is passed first and the server name second.
                 mSbaInstance.LogOn(Me.mDatabaseName, Me.mServerName)
 
-                Notify = "8"
+                LogOnStep = "8"
 
                 mSbaLogOnSucceeded = True
                 SbaLogOn = True
 
-                Notify = "9"
+                LogOnStep = "9"
 
             Catch ex As Exception
                 ' A failed logon leaves mSbaInstance set but mSbaLogOnSucceeded False, so
@@ -564,8 +564,8 @@ Partial Public Class ClsSBA
                 mSbaLogOnSucceeded = False
 
                 DisplayErrorMsgsString( _
-                    "SbaLogOn() failed at " & Notify & System.Environment.NewLine & _
-                    "Tried assembly:   " & ProgramFilesPath & System.Environment.NewLine & _
+                    "SbaLogOn() failed at " & LogOnStep & System.Environment.NewLine & _
+                    "Tried assembly:   " & AssemblyPath & System.Environment.NewLine & _
                     "Tried server:     " & mServerName & System.Environment.NewLine & _
                     "Tried database:   " & mDatabaseName & System.Environment.NewLine & _
                     "Tried comp\user:  " & System.Environment.MachineName & "\" & System.Environment.UserName & System.Environment.NewLine & _
@@ -581,8 +581,8 @@ Partial Public Class ClsSBA
         Catch ex As Exception
 
             DisplayErrorMsgsString( _
-                    "SbaLogOn() failed at " & Notify & System.Environment.NewLine & _
-                    "Tried assembly:   " & ProgramFilesPath & System.Environment.NewLine & _
+                    "SbaLogOn() failed at " & LogOnStep & System.Environment.NewLine & _
+                    "Tried assembly:   " & AssemblyPath & System.Environment.NewLine & _
                     "Tried server:     " & mServerName & System.Environment.NewLine & _
                     "Tried database:   " & mDatabaseName & System.Environment.NewLine & _
                     "Tried comp\user:  " & System.Environment.MachineName & "\" & System.Environment.UserName & System.Environment.NewLine & _

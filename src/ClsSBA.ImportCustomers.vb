@@ -20,8 +20,8 @@ Partial Public Class ClsSBA
         Dim oReader As System.Data.OleDb.OleDbDataReader = Nothing
         Dim lOpen As Boolean = False
         Dim sQuery As String
-        Dim Insert_Query As String
-        Dim Insert2_Query As String
+        Dim Customer_Query As String
+        Dim ShipTo_Query As String
         Dim SBAResult_Query As String
         Dim sCurrencyUnit As String = "NULL"
 
@@ -155,7 +155,7 @@ Partial Public Class ClsSBA
                         oReader.Close()
 
                         If isAcctExisting = False Then
-                            Insert_Query = "INSERT INTO Customers " & _
+                            Customer_Query = "INSERT INTO Customers " & _
                                     "(CustomerName, " & _
                                     "[ContactName(billto)], " & _
                                     "[Address(billto)], " & _
@@ -183,7 +183,7 @@ Partial Public Class ClsSBA
                                     ", " & sBillToCountry & ", " & sBillToPostalCode & ", " & sBillToPhone & ", " & sBillToFax & _
                                     ", " & sBillToEmail & ", " & sCurrencyUnit & ", 1 )"
 
-                            Insert2_Query = "INSERT INTO CustomersExtraShipTo " & _
+                            ShipTo_Query = "INSERT INTO CustomersExtraShipTo " & _
                                         "(ContactName, " & _
                                         "Address, " & _
                                         "City, " & _
@@ -215,7 +215,7 @@ Partial Public Class ClsSBA
 
                         Else
 
-                            Insert_Query = "UPDATE Customers SET " & _
+                            Customer_Query = "UPDATE Customers SET " & _
                             "[ContactName(billto)] = " & sPrimaryContactName & ", " & _
                             "[Address(billto)] = " & sBillToAddress & ", " & _
                             "[City(billto)] = " & sBillToCity & ", " & _
@@ -237,7 +237,7 @@ Partial Public Class ClsSBA
                             "qbIsImported = 1 " & _
                             "WHERE Customers.CustomerName = " & sAccountName & ""
 
-                            Insert2_Query = "UPDATE CustomersExtraShipTo " & _
+                            ShipTo_Query = "UPDATE CustomersExtraShipTo " & _
                             "INNER JOIN Customers ON CustomersExtraShipTo.CustomerID = Customers.CustomerID " & _
                             "SET CustomersExtraShipTo.ContactName = " & sPrimaryContactName & ", " & _
                             "CustomersExtraShipTo.Address = " & sBillToAddress & ", " & _
@@ -258,7 +258,7 @@ Partial Public Class ClsSBA
                         End If
 
 
-                        oCommand = New System.Data.OleDb.OleDbCommand(Insert_Query, oConnection)
+                        oCommand = New System.Data.OleDb.OleDbCommand(Customer_Query, oConnection)
                         Try
                             oCommand.ExecuteNonQuery()
 
@@ -277,7 +277,7 @@ Partial Public Class ClsSBA
 
                         End Try
 
-                        oCommand = New System.Data.OleDb.OleDbCommand(Insert2_Query, oConnection)
+                        oCommand = New System.Data.OleDb.OleDbCommand(ShipTo_Query, oConnection)
                         Try
                             oCommand.ExecuteNonQuery()
 

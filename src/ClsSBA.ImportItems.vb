@@ -18,21 +18,21 @@ Partial Public Class ClsSBA
         Dim OradoConn As System.Data.OleDb.OleDbConnection
         Dim oradoRS As System.Data.OleDb.OleDbDataReader
         Dim blnConnected As Boolean
-        Dim myValue As System.Data.OleDb.OleDbCommand
+        Dim myCommand As System.Data.OleDb.OleDbCommand
         Dim strSQL As String
-        Dim dblOnHand, dblPurchase, dblCost, dblPrice, dblMin, dblMax As Double
+        Dim dblOnHand, dblPurchase, dblCost, dblPrice, dblMin, dblLotQuantity As Double
         Dim ItemAccount As IItemAccount
         Dim myInvItem As IInventoryItemAccount
         Dim myKitItem As IKitItemAccount
         Dim myNonInvItem As INonInventoryItemAccount
         Dim myServItem As IServiceItemAccount
-        Dim lngConvID, lngPreferedVendID, lngUofMID As Long
+        Dim lngConvID, lngSerialLotType, lngUofMID As Long
         Dim dblLeadTime As Double
         Dim strItemName As String
         Dim strItemID As String
         Dim strINSERT_App As String
         Dim strINSERT_Sta, strFilter, StrAssetAcct, strCOGSAcct As String
-        Dim strQtyBreak As String
+        Dim strUofM As String
         Dim dv As DataView
         Dim rowView As DataRowView
         Dim myItemAccView As IItemView
@@ -41,10 +41,10 @@ Partial Public Class ClsSBA
         Dim strProdDesc As String
         Dim strPurchase As String
         Dim strSale As String
-        Dim strDummyItem As String
+        Dim strProdName As String
         Dim AccountType As AccountType
         Dim strUnitOfMeasure As String
-        Dim strItemQtys As String
+        Dim strItemType As String
         Dim blnInactive As Boolean
         Dim strInactive As String
         Dim hshUofM As Collections.Hashtable
@@ -99,29 +99,29 @@ Partial Public Class ClsSBA
                             "WHERE UofMConversion.UofMFromID = UofMConversion.UofMToID " & _
                             "AND UnitsOfMeasure.UnitOfMeasure IS NOT NULL " & _
                             "ORDER BY UnitsOfMeasure.UnitOfMeasure "
-                        myValue = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
-                        oradoRS = myValue.ExecuteReader()
+                        myCommand = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
+                        oradoRS = myCommand.ExecuteReader()
                         While oradoRS.Read()
                             If Not hshUofM.ContainsKey(oradoRS.Item("UnitOfMeasure").ToString) Then hshUofM.Add(oradoRS.Item("UnitOfMeasure").ToString, oradoRS.Item("ConversionID"))
                         End While
                         oradoRS.Close()
 
-                        ' lngPreferedVendID holds the SerialLotTypeDefault value and is written to
+                        ' lngSerialLotType holds the SerialLotTypeDefault value and is written to
                         ' that column on Pro inserts. It stays 0 when no default row exists.
-                        lngPreferedVendID = 0
+                        lngSerialLotType = 0
                         strSQL = "SELECT LongID FROM DefaultValues WHERE FormName=""ItemMaster"" AND ControlName=""SerialLotTypeDefault"" "
-                        myValue = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
-                        oradoRS = myValue.ExecuteReader()
-                        If oradoRS.Read() Then lngPreferedVendID = oradoRS.Item("LongID")
+                        myCommand = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
+                        oradoRS = myCommand.ExecuteReader()
+                        If oradoRS.Read() Then lngSerialLotType = oradoRS.Item("LongID")
                         oradoRS.Close()
 
-                        ' dblMax holds LotQuantityDefault for Pro inserts and falls back to 1 when
+                        ' dblLotQuantity holds LotQuantityDefault for Pro inserts and falls back to 1 when
                         ' no default row exists.
-                        dblMax = 1
+                        dblLotQuantity = 1
                         strSQL = "SELECT LongID FROM DefaultValues WHERE FormName=""ItemMaster"" AND ControlName=""LotQuantityDefault"" "
-                        myValue = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
-                        oradoRS = myValue.ExecuteReader()
-                        If oradoRS.Read() Then dblMax = oradoRS.Item("LongID")
+                        myCommand = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
+                        oradoRS = myCommand.ExecuteReader()
+                        If oradoRS.Read() Then dblLotQuantity = oradoRS.Item("LongID")
                         oradoRS.Close()
                     End If
 
@@ -131,8 +131,8 @@ Partial Public Class ClsSBA
                     ' further down. Add has no duplicate guard, so a repeated ProductID throws and
                     ' is caught by the outer Catch, ending the import. Lookups are case-sensitive.
                     strSQL = "SELECT ProductID FROM Products ORDER BY ProductID "
-                    myValue = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
-                    oradoRS = myValue.ExecuteReader()
+                    myCommand = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
+                    oradoRS = myCommand.ExecuteReader()
                     While oradoRS.Read()
                         hshProds.Add(oradoRS.Item("ProductID").ToString, 1)
                     End While
@@ -179,16 +179,16 @@ Partial Public Class ClsSBA
                         Select Case AccountType
                             Case AccountType.KitItem
                                 myKitItem = ItemAccount
-                                ' strItemQtys already includes its SQL quotes. It goes into
+                                ' strItemType already includes its SQL quotes. It goes into
                                 ' ItemType and into saResult's Description.
-                                strItemQtys = """Group"""
+                                strItemType = """Group"""
                                 dblCost = myKitItem.Cost
                                 dblPurchase = dblCost
                                 dblPrice = myKitItem.SalesPrice
                             Case AccountType.InventoryItem
                                 myInvItem = ItemAccount
                                 strPurchDesc = myInvItem.PurchaseDescription
-                                strItemQtys = """Inventory Item"""
+                                strItemType = """Inventory Item"""
 
                                 ' A null ReorderPoint leaves dblMin at 0.
                                 If Not myInvItem.ReorderPoint.IsNull Then
@@ -206,7 +206,7 @@ Partial Public Class ClsSBA
                             Case AccountType.NonInventoryItem
                                 myNonInvItem = ItemAccount
                                 strPurchDesc = myNonInvItem.PurchaseDescription
-                                strItemQtys = """Non-inventory Item"""
+                                strItemType = """Non-inventory Item"""
                                 dblCost = myNonInvItem.SalesStandardCost
                                 dblPurchase = myNonInvItem.PurchasePrice
                                 dblPrice = myNonInvItem.SalesPrice
@@ -219,7 +219,7 @@ Partial Public Class ClsSBA
                             Case AccountType.ServiceItem
                                 myServItem = ItemAccount
                                 strPurchDesc = myServItem.PurchaseDescription
-                                strItemQtys = """Service"""
+                                strItemType = """Service"""
                                 dblCost = myServItem.SalesStandardCost
                                 dblPurchase = myServItem.PurchasePrice
                                 dblPrice = myServItem.SalesPrice
@@ -249,9 +249,9 @@ Partial Public Class ClsSBA
                         ' An empty description is stored as a single space rather than an empty
                         ' string.
                         If 0 = strSalesDesc.Length Then
-                            strDummyItem = """ """
+                            strProdName = """ """
                         Else
-                            strDummyItem = """" & Replace(strSalesDesc, """", """""") & """"
+                            strProdName = """" & Replace(strSalesDesc, """", """""") & """"
                         End If
 
                         If 0 = strPurchDesc.Length Then
@@ -262,9 +262,9 @@ Partial Public Class ClsSBA
 
                         If 0 = strUnitOfMeasure.Length Then
                             strUnitOfMeasure = "each"
-                            strQtyBreak = """each"""
+                            strUofM = """each"""
                         Else
-                            strQtyBreak = """" & Replace(strUnitOfMeasure, """", """""") & """"
+                            strUofM = """" & Replace(strUnitOfMeasure, """", """""") & """"
                         End If
 
                         If mERPliteModel = ModGeneralUtilities.ERPliteModel.Pro Then
@@ -275,9 +275,9 @@ Partial Public Class ClsSBA
                             If hshUofM.ContainsKey(strUnitOfMeasure) Then
                                 lngConvID = CType(hshUofM(strUnitOfMeasure), Long)
                             Else
-                                strSQL = "SELECT UofMID FROM UnitsOfMeasure WHERE UnitOfMeasure = " & strQtyBreak & " "
-                                myValue = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
-                                oradoRS = myValue.ExecuteReader()
+                                strSQL = "SELECT UofMID FROM UnitsOfMeasure WHERE UnitOfMeasure = " & strUofM & " "
+                                myCommand = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
+                                oradoRS = myCommand.ExecuteReader()
                                 ' HasRows is tested first so the reader is closed on both branches
                                 ' before the next command runs on this connection.
                                 If oradoRS.HasRows Then
@@ -286,15 +286,15 @@ Partial Public Class ClsSBA
                                     oradoRS.Close()
                                 Else
                                     oradoRS.Close()
-                                    strINSERT_App = "INSERT INTO UnitsOfMeasure (UnitOfMeasure) VALUES (" & strQtyBreak & ") "
-                                    myValue = New System.Data.OleDb.OleDbCommand(strINSERT_App, OradoConn)
+                                    strINSERT_App = "INSERT INTO UnitsOfMeasure (UnitOfMeasure) VALUES (" & strUofM & ") "
+                                    myCommand = New System.Data.OleDb.OleDbCommand(strINSERT_App, OradoConn)
                                     Try
-                                        myValue.ExecuteNonQuery()
+                                        myCommand.ExecuteNonQuery()
                                         ' Re-runs the lookup to read the UofMID the insert
                                         ' generated. If the insert fails, lngUofMID stays 0 and
                                         ' the conversion below is written for ID 0.
-                                        myValue = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
-                                        oradoRS = myValue.ExecuteReader()
+                                        myCommand = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
+                                        oradoRS = myCommand.ExecuteReader()
                                         If oradoRS.Read() Then lngUofMID = oradoRS.Item("UofMID")
                                         oradoRS.Close()
                                     Catch ex As Exception
@@ -306,16 +306,16 @@ Partial Public Class ClsSBA
                                 ' exists, is reported only. The lookup below still finds any
                                 ' existing row.
                                 strINSERT_App = "INSERT INTO UofMConversion (ConversionFactor,UofMFromID,UofMToID) VALUES (1, " & lngUofMID & ", " & lngUofMID & ") "
-                                myValue = New System.Data.OleDb.OleDbCommand(strINSERT_App, OradoConn)
+                                myCommand = New System.Data.OleDb.OleDbCommand(strINSERT_App, OradoConn)
                                 Try
-                                    myValue.ExecuteNonQuery()
+                                    myCommand.ExecuteNonQuery()
                                 Catch ex As Exception
                                     DisplayErrorMsgs(ex, 0)
                                 End Try
 
                                 strSQL = "SELECT ConversionID FROM UofMConversion WHERE UofMConversion.UofMFromID = " & lngUofMID & " AND UofMConversion.UofMToID = " & lngUofMID & " "
-                                myValue = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
-                                oradoRS = myValue.ExecuteReader()
+                                myCommand = New System.Data.OleDb.OleDbCommand(strSQL, OradoConn)
+                                oradoRS = myCommand.ExecuteReader()
                                 If oradoRS.Read() Then
                                     ' The key is always absent in this branch, so lngConvID is set
                                     ' whenever a row is found. Otherwise it stays 0, and 0 is
@@ -367,10 +367,10 @@ Partial Public Class ClsSBA
                                    "AvgUnitPrice, qbIsImported, " & _
                                    "Acct, COGSAcct, AssetAcct, IncomeAcct, ExpenseAcct, POConversionID, SerialLotTypeDefault, LotQuantityDefault " & _
                                    ") VALUES (" _
-                                   & strItemID & ", " & strItemID & ", " & strDummyItem & ", " & strProdDesc & ", " & Str(dblMin) & ", " & Str(dblPrice) & ", " & Str(dblCost) _
-                                   & ", " & Str(dblPurchase) & ", " & strItemQtys & ", " & strQtyBreak & ", " & strFilter _
+                                   & strItemID & ", " & strItemID & ", " & strProdName & ", " & strProdDesc & ", " & Str(dblMin) & ", " & Str(dblPrice) & ", " & Str(dblCost) _
+                                   & ", " & Str(dblPurchase) & ", " & strItemType & ", " & strUofM & ", " & strFilter _
                                    & ", 'Purchased', 0, 0, 0, 0, 0, 'T', 'Released', 0, 0, 0, 1, NULL, " & strCOGSAcct & ", " _
-                                   & StrAssetAcct & ", " & strSale & ", " & strPurchase & ", " & lngConvID & ", " & lngPreferedVendID & ", " & Str(dblMax) & " ) "
+                                   & StrAssetAcct & ", " & strSale & ", " & strPurchase & ", " & lngConvID & ", " & lngSerialLotType & ", " & Str(dblLotQuantity) & " ) "
                             Else
                                 strINSERT_App = "INSERT INTO Products (ProductID, qbFullName, ProductName, ProductDescription, ReorderLevel, CustUnitPrice, " & _
                                    "StandardUnitPrice, UnitPrice, ItemType, UnitsOfMeasure, ItemFilter, Manufacturer, LeadTime, " & _
@@ -378,39 +378,39 @@ Partial Public Class ClsSBA
                                    "Released, PhysicalCount, DynamicCount, " & _
                                    "AvgUnitPrice, qbIsImported, " & _
                                    "Acct, COGSAcct, AssetAcct, IncomeAcct, ExpenseAcct) VALUES (" _
-                                   & strItemID & ", " & strItemID & ", " & strDummyItem & ", " & strProdDesc & ", " & Str(dblMin) & ", " & Str(dblPrice) & ", " & Str(dblCost) _
-                                   & ", " & Str(dblPurchase) & ", " & strItemQtys & ", " & strQtyBreak & ", " & strFilter _
+                                   & strItemID & ", " & strItemID & ", " & strProdName & ", " & strProdDesc & ", " & Str(dblMin) & ", " & Str(dblPrice) & ", " & Str(dblCost) _
+                                   & ", " & Str(dblPurchase) & ", " & strItemType & ", " & strUofM & ", " & strFilter _
                                    & ", 'Purchased', 0, 0, 0, 0, 0, 'T', 'Released', 0, 0, 0, 1, NULL, " & strCOGSAcct & ", " _
                                    & StrAssetAcct & ", " & strSale & ", " & strPurchase & ") "
                             End If
-                            strINSERT_Sta = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & strItemID & ", " & strItemQtys & ", ""Added"")"
+                            strINSERT_Sta = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & strItemID & ", " & strItemType & ", ""Added"")"
                         Else
                             ' Updates leave UnitsOfMeasure, ItemFilter and the Pro-only columns
                             ' untouched, and they clear Acct. Only inventory items update
                             ' ReorderLevel.
                             Select Case AccountType
                                 Case AccountType.KitItem
-                                    strINSERT_App = "UPDATE Products SET ProductName = " & strDummyItem & ", ProductDescription = " & strProdDesc _
-                                               & ", CustUnitPrice = " & Str(dblPrice) & ", UnitPrice = " & Str(dblPurchase) & ", StandardUnitPrice = " & Str(dblCost) & ", ItemType = " & strItemQtys _
+                                    strINSERT_App = "UPDATE Products SET ProductName = " & strProdName & ", ProductDescription = " & strProdDesc _
+                                               & ", CustUnitPrice = " & Str(dblPrice) & ", UnitPrice = " & Str(dblPurchase) & ", StandardUnitPrice = " & Str(dblCost) & ", ItemType = " & strItemType _
                                                & ", Acct = NULL, COGSAcct = " & strCOGSAcct & ", AssetAcct = " & StrAssetAcct _
                                                & ", IncomeAcct = " & strSale & ", ExpenseAcct = " & strPurchase _
                                                & ", qbIsImported = 1 WHERE ProductID = " & strItemID & " "
                                 Case AccountType.InventoryItem
-                                    strINSERT_App = "UPDATE Products SET ProductName = " & strDummyItem & ", ProductDescription = " & strProdDesc _
+                                    strINSERT_App = "UPDATE Products SET ProductName = " & strProdName & ", ProductDescription = " & strProdDesc _
                                                & ", ReorderLevel = " & Str(dblMin) _
-                                               & ", CustUnitPrice = " & Str(dblPrice) & ", UnitPrice = " & Str(dblPurchase) & ", StandardUnitPrice = " & Str(dblCost) & ", ItemType = " & strItemQtys _
+                                               & ", CustUnitPrice = " & Str(dblPrice) & ", UnitPrice = " & Str(dblPurchase) & ", StandardUnitPrice = " & Str(dblCost) & ", ItemType = " & strItemType _
                                                & ", Acct = NULL, COGSAcct = " & strCOGSAcct & ", AssetAcct = " & StrAssetAcct _
                                                & ", IncomeAcct = " & strSale & ", ExpenseAcct = " & strPurchase _
                                                & ", qbIsImported = 1 WHERE ProductID = " & strItemID & " "
                                 Case AccountType.NonInventoryItem
-                                    strINSERT_App = "UPDATE Products SET ProductName = " & strDummyItem & ", ProductDescription = " & strProdDesc _
-                                               & ", CustUnitPrice = " & Str(dblPrice) & ", UnitPrice = " & Str(dblPurchase) & ", StandardUnitPrice = " & Str(dblCost) & ", ItemType = " & strItemQtys _
+                                    strINSERT_App = "UPDATE Products SET ProductName = " & strProdName & ", ProductDescription = " & strProdDesc _
+                                               & ", CustUnitPrice = " & Str(dblPrice) & ", UnitPrice = " & Str(dblPurchase) & ", StandardUnitPrice = " & Str(dblCost) & ", ItemType = " & strItemType _
                                                & ", Acct = NULL, COGSAcct = " & strCOGSAcct & ", AssetAcct = " & StrAssetAcct _
                                                & ", IncomeAcct = " & strSale & ", ExpenseAcct = " & strPurchase _
                                                & ", qbIsImported = 1 WHERE ProductID = " & strItemID & " "
                                 Case AccountType.ServiceItem
-                                    strINSERT_App = "UPDATE Products SET ProductName = " & strDummyItem & ", ProductDescription = " & strProdDesc _
-                                               & ", CustUnitPrice = " & Str(dblPrice) & ", UnitPrice = " & Str(dblPurchase) & ", StandardUnitPrice = " & Str(dblCost) & ", ItemType = " & strItemQtys _
+                                    strINSERT_App = "UPDATE Products SET ProductName = " & strProdName & ", ProductDescription = " & strProdDesc _
+                                               & ", CustUnitPrice = " & Str(dblPrice) & ", UnitPrice = " & Str(dblPurchase) & ", StandardUnitPrice = " & Str(dblCost) & ", ItemType = " & strItemType _
                                                & ", Acct = NULL, COGSAcct = " & strCOGSAcct & ", AssetAcct = " & StrAssetAcct _
                                                & ", IncomeAcct = " & strSale & ", ExpenseAcct = " & strPurchase _
                                                & ", qbIsImported = 1 WHERE ProductID = " & strItemID & " "
@@ -418,20 +418,20 @@ Partial Public Class ClsSBA
                                     DisplayErrorMsgsString("An Item was found in Item list which was of unknown type:  " _
                                          & strItemName, "Item of Unknown Type Found")
                             End Select
-                            strINSERT_Sta = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & strItemID & ", " & strItemQtys & ", ""Updated"")"
+                            strINSERT_Sta = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & strItemID & ", " & strItemType & ", ""Updated"")"
                         End If
                         ' The product write and the saResult write each have their own Try. A
                         ' failed statement shows a message and the loop moves on, so an "Added" or
                         ' "Updated" row in saResult does not prove the product write succeeded.
-                        myValue = New System.Data.OleDb.OleDbCommand(strINSERT_App, OradoConn)
+                        myCommand = New System.Data.OleDb.OleDbCommand(strINSERT_App, OradoConn)
                         Try
-                            myValue.ExecuteNonQuery()
+                            myCommand.ExecuteNonQuery()
                         Catch ex As Exception
                             DisplayErrorMsgs(ex, 0)
                         End Try
-                        myValue = New System.Data.OleDb.OleDbCommand(strINSERT_Sta, OradoConn)
+                        myCommand = New System.Data.OleDb.OleDbCommand(strINSERT_Sta, OradoConn)
                         Try
-                            myValue.ExecuteNonQuery()
+                            myCommand.ExecuteNonQuery()
                         Catch ex As Exception
                             DisplayErrorMsgs(ex, 0)
                         End Try

@@ -48,7 +48,7 @@ Partial Public Class ClsSBA
         Dim dvBase As DataView
         Dim rdBase As DataRowView
         Dim cbBase As OleDbCommand
-        Dim bSBA As Boolean
+        Dim bExists As Boolean
         Dim bTaxable As Boolean
         Dim rdBase1 As OleDbDataReader
         Dim cmd As String
@@ -91,9 +91,9 @@ Partial Public Class ClsSBA
                 rdBase1 = cbBase.ExecuteReader
                 ' The existence test decides between INSERT and UPDATE. The reader is closed
                 ' before the next command runs on the same connection.
-                bSBA = rdBase1.HasRows
+                bExists = rdBase1.HasRows
                 rdBase1.Close()
-                If Not bSBA Then
+                If Not bExists Then
                     cmd = "INSERT INTO " & strTbl & " ( TaxItemName, Members ) VALUES (" & _
                         strTblRow & ", " & strv & ")"
                     strDesc = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & _
@@ -158,9 +158,9 @@ Partial Public Class ClsSBA
                 cmd1 = "SELECT TaxItemName FROM SalesTaxRates WHERE TaxItemName = " & strTblRow
                 cbBase = New OleDbCommand(cmd1, oSBAcn)
                 rdBase1 = cbBase.ExecuteReader
-                bSBA = rdBase1.HasRows
+                bExists = rdBase1.HasRows
                 rdBase1.Close()
-                If Not bSBA Then
+                If Not bExists Then
                     cmd = "INSERT INTO SalesTaxRates ( TaxItemName, TaxItemDesc, TaxItemRate ) VALUES (" & _
                         strTblRow & ", " & strv & ", " & Str(decVal) & ")"
                     strDesc = "INSERT INTO saResult (Item, Description, [Action]) VALUES (" & _
@@ -225,9 +225,9 @@ Partial Public Class ClsSBA
                 cmd1 = "SELECT TaxItemName FROM SalesTaxRates WHERE TaxItemName = " & strTblRow
                 cbBase = New OleDbCommand(cmd1, oSBAcn)
                 rdBase1 = cbBase.ExecuteReader
-                bSBA = rdBase1.HasRows
+                bExists = rdBase1.HasRows
                 rdBase1.Close()
-                If Not bSBA Then
+                If Not bExists Then
                     cmd = "INSERT INTO SalesTaxRates ( TaxItemName, TaxItemDesc, TaxItemRate ) VALUES (" & _
                         strTblRow & ", " & strDesc & ", " & Str(decVal) & ")"
                     ' strNm is reused here to hold the result-log statement.
@@ -312,7 +312,7 @@ Partial Public Class ClsSBA
         Dim dvBase As DataView
         Dim rdBase As DataRowView
         Dim cbBase As OleDbCommand
-        Dim bSBA As Boolean
+        Dim bExists As Boolean
         Dim rdBase1 As OleDbDataReader
         Dim cmd As String
         Dim cmd1 As String
@@ -336,9 +336,9 @@ Partial Public Class ClsSBA
                 cmd1 = "SELECT ShippingTerm FROM [Shipping Terms] WHERE ShippingTerm = " & strTblRow
                 cbBase = New OleDbCommand(cmd1, oSBAcn)
                 rdBase1 = cbBase.ExecuteReader
-                bSBA = rdBase1.HasRows
+                bExists = rdBase1.HasRows
                 rdBase1.Close()
-                If Not bSBA Then
+                If Not bExists Then
                     cmd = "INSERT INTO [Shipping Terms] ( " & _
                         "ShippingTerm ) VALUES (" & _
                         strTblRow & ")"
